@@ -1,0 +1,219 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class Consom
+    Inherits System.Windows.Forms.UserControl
+
+    'UserControl remplace la méthode Dispose pour nettoyer la liste des composants.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Requise par le Concepteur Windows Form
+    Private components As System.ComponentModel.IContainer
+
+    'REMARQUE : la procédure suivante est requise par le Concepteur Windows Form
+    'Elle peut être modifiée à l'aide du Concepteur Windows Form.  
+    'Ne la modifiez pas à l'aide de l'éditeur de code.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.BtnSortie = New System.Windows.Forms.Button
+        Me.LblStat = New System.Windows.Forms.Label
+        Me.DG = New System.Windows.Forms.DataGrid
+        Me.SPPISTOLPRD = New System.Windows.Forms.DataGridTableStyle
+        Me.DARTICLE = New System.Windows.Forms.DataGridTextBoxColumn
+        Me.DQTE_UN_STOCK = New System.Windows.Forms.DataGridTextBoxColumn
+        Me.DLOC = New System.Windows.Forms.DataGridTextBoxColumn
+        Me.GSCHANGELOC = New System.Windows.Forms.DataGridTableStyle
+        Me.DataGridTextBoxColumn1 = New System.Windows.Forms.DataGridTextBoxColumn
+        Dim DataGridTextBoxColumn3 As System.Windows.Forms.DataGridTextBoxColumn
+        Me.DataGridTextBoxColumn2 = New System.Windows.Forms.DataGridTextBoxColumn
+        Me.Panel1 = New System.Windows.Forms.Panel
+        Me.Label1 = New System.Windows.Forms.Label
+        Me.Label2 = New System.Windows.Forms.Label
+        Me.BtnTerm = New System.Windows.Forms.Button
+        Me.BtnShuttle = New System.Windows.Forms.Button
+        DataGridTextBoxColumn3 = New System.Windows.Forms.DataGridTextBoxColumn
+        Me.Panel1.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'DataGridTextBoxColumn3
+        '
+        DataGridTextBoxColumn3.Format = "0.00"
+        DataGridTextBoxColumn3.FormatInfo = Nothing
+        DataGridTextBoxColumn3.HeaderText = "QTE"
+        DataGridTextBoxColumn3.MappingName = "QTE"
+        DataGridTextBoxColumn3.Width = 0
+        '
+        'BtnSortie
+        '
+        Me.BtnSortie.BackColor = System.Drawing.Color.BlanchedAlmond
+        Me.BtnSortie.Font = New System.Drawing.Font("Tahoma", 14.0!, System.Drawing.FontStyle.Bold)
+        Me.BtnSortie.Location = New System.Drawing.Point(0, 6)
+        Me.BtnSortie.Name = "BtnSortie"
+        Me.BtnSortie.Size = New System.Drawing.Size(241, 33)
+        Me.BtnSortie.TabIndex = 3
+        Me.BtnSortie.Text = "SORTIE (ESC)"
+        '
+        'LblStat
+        '
+        Me.LblStat.BackColor = System.Drawing.Color.DarkBlue
+        Me.LblStat.Dock = System.Windows.Forms.DockStyle.Top
+        Me.LblStat.Font = New System.Drawing.Font("Tahoma", 14.0!, System.Drawing.FontStyle.Bold)
+        Me.LblStat.ForeColor = System.Drawing.Color.BlanchedAlmond
+        Me.LblStat.Location = New System.Drawing.Point(0, 26)
+        Me.LblStat.Name = "LblStat"
+        Me.LblStat.Size = New System.Drawing.Size(241, 29)
+        '
+        'DG
+        '
+        Me.DG.BackgroundColor = System.Drawing.Color.FromArgb(CType(CType(128, Byte), Integer), CType(CType(128, Byte), Integer), CType(CType(128, Byte), Integer))
+        Me.DG.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.DG.Font = New System.Drawing.Font("Arial", 14.0!, System.Drawing.FontStyle.Bold)
+        Me.DG.Location = New System.Drawing.Point(0, 110)
+        Me.DG.Name = "DG"
+        Me.DG.RowHeadersVisible = False
+        Me.DG.Size = New System.Drawing.Size(241, 116)
+        Me.DG.TabIndex = 6
+        Me.DG.TableStyles.Add(Me.SPPISTOLPRD)
+        Me.DG.TableStyles.Add(Me.GSCHANGELOC)
+        '
+        'SPPISTOLPRD
+        '
+        Me.SPPISTOLPRD.GridColumnStyles.Add(Me.DARTICLE)
+        Me.SPPISTOLPRD.GridColumnStyles.Add(Me.DQTE_UN_STOCK)
+        Me.SPPISTOLPRD.GridColumnStyles.Add(Me.DLOC)
+        Me.SPPISTOLPRD.MappingName = "SPPISTOLPRD"
+        '
+        'DARTICLE
+        '
+        Me.DARTICLE.Format = ""
+        Me.DARTICLE.FormatInfo = Nothing
+        Me.DARTICLE.HeaderText = "Art"
+        Me.DARTICLE.MappingName = "ARTICLE"
+        Me.DARTICLE.Width = 100
+        '
+        'DQTE_UN_STOCK
+        '
+        Me.DQTE_UN_STOCK.Format = "0.00"
+        Me.DQTE_UN_STOCK.FormatInfo = Nothing
+        Me.DQTE_UN_STOCK.HeaderText = "Qté"
+        Me.DQTE_UN_STOCK.MappingName = "QTE_UN_STOCK"
+        '
+        'DLOC
+        '
+        Me.DLOC.Format = ""
+        Me.DLOC.FormatInfo = Nothing
+        Me.DLOC.HeaderText = "Loc"
+        Me.DLOC.MappingName = "LOC"
+        Me.DLOC.Width = 80
+        '
+        'GSCHANGELOC
+        '
+        Me.GSCHANGELOC.GridColumnStyles.Add(Me.DataGridTextBoxColumn1)
+        Me.GSCHANGELOC.GridColumnStyles.Add(DataGridTextBoxColumn3)
+        Me.GSCHANGELOC.GridColumnStyles.Add(Me.DataGridTextBoxColumn2)
+        Me.GSCHANGELOC.MappingName = "CHANGELOC"
+        '
+        'DataGridTextBoxColumn1
+        '
+        Me.DataGridTextBoxColumn1.Format = ""
+        Me.DataGridTextBoxColumn1.FormatInfo = Nothing
+        Me.DataGridTextBoxColumn1.HeaderText = "CONTEN."
+        Me.DataGridTextBoxColumn1.MappingName = "PALETTE"
+        Me.DataGridTextBoxColumn1.Width = 105
+        '
+        'DataGridTextBoxColumn2
+        '
+        Me.DataGridTextBoxColumn2.Format = ""
+        Me.DataGridTextBoxColumn2.FormatInfo = Nothing
+        Me.DataGridTextBoxColumn2.HeaderText = "LOC"
+        Me.DataGridTextBoxColumn2.MappingName = "LOC"
+        Me.DataGridTextBoxColumn2.Width = 125
+        '
+        'Panel1
+        '
+        Me.Panel1.BackColor = System.Drawing.Color.DarkBlue
+        Me.Panel1.Controls.Add(Me.BtnSortie)
+        Me.Panel1.Dock = System.Windows.Forms.DockStyle.Bottom
+        Me.Panel1.Location = New System.Drawing.Point(0, 226)
+        Me.Panel1.Name = "Panel1"
+        Me.Panel1.Size = New System.Drawing.Size(241, 43)
+        '
+        'Label1
+        '
+        Me.Label1.BackColor = System.Drawing.Color.DarkBlue
+        Me.Label1.Dock = System.Windows.Forms.DockStyle.Top
+        Me.Label1.Font = New System.Drawing.Font("Tahoma", 12.0!, System.Drawing.FontStyle.Bold)
+        Me.Label1.ForeColor = System.Drawing.Color.BlanchedAlmond
+        Me.Label1.Location = New System.Drawing.Point(0, 0)
+        Me.Label1.Name = "Label1"
+        Me.Label1.Size = New System.Drawing.Size(241, 26)
+        Me.Label1.Text = "Consommation série"
+        '
+        'Label2
+        '
+        Me.Label2.BackColor = System.Drawing.Color.DarkBlue
+        Me.Label2.Dock = System.Windows.Forms.DockStyle.Top
+        Me.Label2.Font = New System.Drawing.Font("Tahoma", 14.0!, System.Drawing.FontStyle.Bold)
+        Me.Label2.ForeColor = System.Drawing.Color.BlanchedAlmond
+        Me.Label2.Location = New System.Drawing.Point(0, 55)
+        Me.Label2.Name = "Label2"
+        Me.Label2.Size = New System.Drawing.Size(241, 55)
+        '
+        'BtnTerm
+        '
+        Me.BtnTerm.BackColor = System.Drawing.Color.BlanchedAlmond
+        Me.BtnTerm.Location = New System.Drawing.Point(170, 0)
+        Me.BtnTerm.Name = "BtnTerm"
+        Me.BtnTerm.Size = New System.Drawing.Size(71, 22)
+        Me.BtnTerm.TabIndex = 11
+        Me.BtnTerm.Text = "Terminer"
+        '
+        'BtnShuttle
+        '
+        Me.BtnShuttle.BackColor = System.Drawing.Color.BlanchedAlmond
+        Me.BtnShuttle.Font = New System.Drawing.Font("Tahoma", 14.0!, System.Drawing.FontStyle.Bold)
+        Me.BtnShuttle.Location = New System.Drawing.Point(0, 79)
+        Me.BtnShuttle.Name = "BtnShuttle"
+        Me.BtnShuttle.Size = New System.Drawing.Size(241, 31)
+        Me.BtnShuttle.TabIndex = 16
+        Me.BtnShuttle.Text = "SORTIE SHUTTLE"
+        Me.BtnShuttle.Visible = False
+        '
+        'Consom
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
+        Me.BackColor = System.Drawing.Color.DarkRed
+        Me.Controls.Add(Me.BtnShuttle)
+        Me.Controls.Add(Me.BtnTerm)
+        Me.Controls.Add(Me.DG)
+        Me.Controls.Add(Me.Label2)
+        Me.Controls.Add(Me.LblStat)
+        Me.Controls.Add(Me.Label1)
+        Me.Controls.Add(Me.Panel1)
+        Me.Name = "Consom"
+        Me.Size = New System.Drawing.Size(241, 269)
+        Me.Panel1.ResumeLayout(False)
+        Me.ResumeLayout(False)
+
+    End Sub
+    Friend WithEvents BtnSortie As System.Windows.Forms.Button
+    Friend WithEvents LblStat As System.Windows.Forms.Label
+    Friend WithEvents DG As System.Windows.Forms.DataGrid
+    Friend WithEvents GSCHANGELOC As System.Windows.Forms.DataGridTableStyle
+    Friend WithEvents DataGridTextBoxColumn1 As System.Windows.Forms.DataGridTextBoxColumn
+    Friend WithEvents DataGridTextBoxColumn2 As System.Windows.Forms.DataGridTextBoxColumn
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents SPPISTOLPRD As System.Windows.Forms.DataGridTableStyle
+    Friend WithEvents DARTICLE As System.Windows.Forms.DataGridTextBoxColumn
+    Friend WithEvents DQTE_UN_STOCK As System.Windows.Forms.DataGridTextBoxColumn
+    Friend WithEvents DLOC As System.Windows.Forms.DataGridTextBoxColumn
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents BtnTerm As System.Windows.Forms.Button
+    Friend WithEvents BtnShuttle As System.Windows.Forms.Button
+End Class
