@@ -74,7 +74,6 @@ Partial Class Alim
         Me.DG.Size = New System.Drawing.Size(241, 98)
         Me.DG.TabIndex = 6
         Me.DG.TableStyles.Add(Me.GSCHANGELOC)
-        Me.DG.TableStyles.Add(Me.GSTBAJUTS)
         '
         'GSCHANGELOC
         '
@@ -103,6 +102,7 @@ Partial Class Alim
         '
         Me.GSTBAJUTS.GridColumnStyles.Add(Me.INFOS)
         Me.GSTBAJUTS.MappingName = "TBAJUST"
+        Me.DG.TableStyles.Add(Me.GSTBAJUTS)
         '
         'INFOS
         '

@@ -72,7 +72,6 @@ Partial Class ConsDirecte
         Me.DG.Size = New System.Drawing.Size(241, 98)
         Me.DG.TabIndex = 6
         Me.DG.TableStyles.Add(Me.GSCHANGELOC)
-        Me.DG.TableStyles.Add(Me.GSTBAJUST)
         '
         'GSCHANGELOC
         '
@@ -101,6 +100,7 @@ Partial Class ConsDirecte
         '
         Me.GSTBAJUST.GridColumnStyles.Add(Me.INFOS)
         Me.GSTBAJUST.MappingName = "TBAJUST"
+        Me.DG.TableStyles.Add(Me.GSTBAJUST)
         '
         'INFOS
         '

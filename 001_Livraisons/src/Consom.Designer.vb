@@ -78,7 +78,6 @@ Partial Class Consom
         Me.DG.Size = New System.Drawing.Size(241, 116)
         Me.DG.TabIndex = 6
         Me.DG.TableStyles.Add(Me.SPPISTOLPRD)
-        Me.DG.TableStyles.Add(Me.GSCHANGELOC)
         '
         'SPPISTOLPRD
         '
@@ -116,6 +115,7 @@ Partial Class Consom
         Me.GSCHANGELOC.GridColumnStyles.Add(DataGridTextBoxColumn3)
         Me.GSCHANGELOC.GridColumnStyles.Add(Me.DataGridTextBoxColumn2)
         Me.GSCHANGELOC.MappingName = "CHANGELOC"
+        Me.DG.TableStyles.Add(Me.GSCHANGELOC)
         '
         'DataGridTextBoxColumn1
         '

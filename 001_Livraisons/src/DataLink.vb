@@ -43,7 +43,7 @@ Partial Public Class DataLink
     Private Const AC_LINE_ONLINE As Byte = 1
     Private Const AC_LINE_BACKUP_POWER As Byte = 2
     Private Const AC_LINE_UNKNOWN As Byte = 255
-    <CLSCompliant(False)> Public Class SYSTEM_POWER_STATUS_EX
+    <CLSCompliant(False), StructLayout(LayoutKind.Sequential)> Public Class SYSTEM_POWER_STATUS_EX
         Public ACLineStatus As [Byte]
         Public BatteryFlag As [Byte]
         Public BatteryLifePercent As [Byte]
@@ -64,7 +64,7 @@ Partial Public Class DataLink
     (ByVal lpSystemPowerStatus As SYSTEM_POWER_STATUS_EX2, ByVal dwLen As UInteger, _
     ByVal fUpdate As Boolean) As UInteger
 
-    <CLSCompliant(False)> Public Class SYSTEM_POWER_STATUS_EX2
+    <CLSCompliant(False), StructLayout(LayoutKind.Sequential)> Public Class SYSTEM_POWER_STATUS_EX2
 
         Public ACLineStatus As [Byte]
         Public BatteryFlag As [Byte]
@@ -96,8 +96,7 @@ Partial Public Class DataLink
             Directory.CreateDirectory("\BACKUP")
         End If
         If File.Exists("\BACKUP\LivraisonDatabase.sdf") = False Then
-            Exe = System.Reflection.Assembly.GetExecutingAssembly().GetName.CodeBase
-            Exe = Exe.Substring(0, Exe.LastIndexOf("\"))
+            Exe = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
             File.Copy(Exe & "\LivraisonDatabase.sdf", "\BACKUP\LivraisonDatabase.sdf")
         End If
         Try
@@ -135,13 +134,17 @@ Partial Public Class DataLink
         End Try
 
 
-        ConSQL = New System.Data.SqlClient.SqlConnection("Data Source=192.168.0.102;Initial Catalog=IXRERA;Persist Security Info=True;User ID=sa;PWD=YOUR_PASSWORD;TimeOut=10")
+        ConSQL = New System.Data.SqlClient.SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("IXRERA").ConnectionString)
         ConCe = New System.Data.SqlServerCe.SqlCeConnection("Data Source=\BACKUP\LivraisonDatabase.sdf")
 
         ThreadConnectBase = New Threading.Thread(AddressOf TestConnectBase)
         ThreadConnectBase.Start()
         UpdateBase()
         AddHandler ConSQL.StateChange, AddressOf Con_StateChange
+    End Sub
+
+    Private Sub Con_StateChange(ByVal sender As Object, ByVal e As System.Data.StateChangeEventArgs)
+        RaiseEvent connection_StateChange(sender, e)
     End Sub
 
     Private Sub UpdateBase()
@@ -427,8 +430,7 @@ FillFromCe:
                 ConCe.Dispose()
                 ConCe = Nothing
                 File.Delete("\BACKUP\LivraisonDatabase.sdf")
-                Dim Exe As String = System.Reflection.Assembly.GetExecutingAssembly().GetName.CodeBase
-                Exe = Exe.Substring(0, Exe.LastIndexOf("\"))
+                Dim Exe As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 File.Copy(Exe & "\LivraisonDatabase.sdf", "\BACKUP\LivraisonDatabase.sdf")
                 ConCe = New System.Data.SqlServerCe.SqlCeConnection("Data Source=\BACKUP\LivraisonDatabase.sdf")
                 UpdateBase()

@@ -95,6 +95,25 @@ Module General
     End Function
 
     Public _Main As Main
+    Private Delegate Function LocD() As String
+    ''' <summary>
+    ''' Shows ChoixLoc on _Main's thread and returns the caption of the site pressed, or Nothing.
+    ''' </summary>
+    Public Function _Loc() As String
+        Return CStr(CType(_Main, Control).Invoke(New LocD(AddressOf LocF)))
+    End Function
+
+    Private Function LocF() As String
+        Dim d As New ChoixLoc
+        d.LoadVal()
+        Select Case d.ShowDialog
+            Case DialogResult.OK
+                Return d.BtnOK.Text
+            Case DialogResult.No
+                Return d.BtnNO.Text
+        End Select
+        Return Nothing
+    End Function
     Private Delegate Function InputBoxD(ByVal Text As String, ByVal Defaut As String, ByVal Title As String, ByVal AutoValidLength As Integer) As String
     ''' <summary>
     ''' An exception gives "Cancel", the same value as a user cancel. A typed "Cancel" cannot be

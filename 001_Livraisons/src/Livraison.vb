@@ -32,19 +32,19 @@ Public Class Livraison
     ''' <summary>
     ''' Forwards keys from the host so that scanner-terminal keys reach this screen.
     ''' </summary>
-    Public Overloads Sub KeyDownMain(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Public Overloads Sub KeyDownMain(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Implements IScanable.KeyDownMain
         Palette_KeyDown(sender, e)
     End Sub
 
     ''' <summary>
     ''' Clearing the order selection always starts on the order list.
     ''' </summary>
-    Public Sub Load(ByVal Param As String, ByVal Param1 As String, ByVal Param2 As String)
+    Public Sub Load(ByVal Param As String, ByVal Param1 As String, ByVal Param2 As String) Implements IScanable.Load
         DrSech = Nothing
         Panel1.Height = BtnSortie.Height + 6
     End Sub
 
-    Public Sub Scan(ByVal Value As String)
+    Public Sub Scan(ByVal Value As String) Implements IScanable.Scan
         Try
 
             ' Scans are ignored while General.Inpt is set.
