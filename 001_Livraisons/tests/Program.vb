@@ -49,9 +49,17 @@ Public Class Program
         _Server.WaitForExit()
     End Sub
 
-    ''' <summary>The sample data again on the server, reloaded by the program; the menu shown.</summary>
-    Public Sub Reset()
+    ''' <summary>
+    ''' The sample data again on the server (unless SampleData is False), reloaded by the program;
+    ''' the menu shown.
+    ''' </summary>
+    Public Sub Reset(Optional ByVal SampleData As Boolean = True)
         Key(Keys.Escape)
+        If SampleData Then ResetServer()
+        Drive(Sub() General.Ds.LoadData(False, True), False, {})
+    End Sub
+
+    Private Sub ResetServer()
         Using Con As New SqliteConnection("Data Source=" & ServerFile)
             Con.Open()
             Dim Tables As New List(Of String)
@@ -68,7 +76,6 @@ Public Class Program
                 Cmd.ExecuteNonQuery()
             End Using
         End Using
-        Drive(Sub() General.Ds.LoadData(False, True), False, {})
     End Sub
 
     ''' <summary>A read, as the scanner's queue hands it to Main.TreatScan.</summary>
@@ -152,6 +159,11 @@ Public Class Program
             Thread.Sleep(50)
         Loop
     End Sub
+
+    ''' <summary>The rows of one of the program's tables, as its screens see them.</summary>
+    Public Function Rows(ByVal Table As String, ByVal Filter As String) As DataRow()
+        Return CType(General._Main.Invoke(Function() General.Ds.Tables(Table).Table.Select(Filter)), DataRow())
+    End Function
 
     ''' <summary>The first value of a query on the terminal's local database.</summary>
     Public Function Local(ByVal Sql As String) As Object
