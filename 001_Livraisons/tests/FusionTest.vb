@@ -1,0 +1,45 @@
+Imports System.Windows.Forms
+Imports Xunit
+
+''' <summary>FUSION PALETTES (F5): a container emptied into another; an article moved between V-locations.</summary>
+<Collection("Program")>
+Public Class FusionTest
+    Private ReadOnly P As Program
+
+    Public Sub New(ByVal P As Program)
+        Me.P = P
+        P.Reset()
+        P.Key(Keys.F5)
+    End Sub
+
+    <Fact>
+    Public Sub AContainerMergedIntoOneOfTheSameArticle()
+        Assert.IsType(Of Fus)(P.Screen)
+        Assert.Empty(P.Read("10000002"))
+        Assert.Equal({"NOUVEAU STOCK 10000001" & vbCrLf & "15"}, P.Read("10000001"))
+        Program.WaitFor(Function() CLng(P.Server("SELECT COUNT(*) FROM SPLocStockTb WHERE FUSION=1 AND ((PALETTE='10000001' AND QTE_UN_STOCK=5) OR (PALETTE='10000002' AND QTE_UN_STOCK=-5))")) = 2)
+        Assert.Empty(P.Rows("SPLocStockTb", "PALETTE='10000002' AND ISNEW=0"))
+    End Sub
+
+    <Fact>
+    Public Sub AContainerOfAnotherArticleIsRefused()
+        P.Read("10000002")
+        Assert.Equal({"L'ARTICLE NE CORRESPOND PAS !"}, P.Read("10000003"))
+        Assert.Equal(0L, P.Server("SELECT COUNT(*) FROM SPLocStockTb"))
+    End Sub
+
+    <Fact>
+    Public Sub ABacListsTheStockOfItsArticle()
+        Assert.Empty(P.Read("0012"))
+        Dim Shown As DataTable = CType(CType(P.Screen, Fus).DG.DataSource, DataTable)
+        Assert.Equal({"VITRAGE", "10000002", "10000001"}, Shown.Rows.Cast(Of DataRow).Select(Function(R) CStr(R("PALETTE"))))
+    End Sub
+
+    <Fact>
+    Public Sub AnArticleMovedFromOneVLocationToAnother()
+        Assert.Empty(P.Read("V0001"))
+        Assert.Empty(P.Read("ART0002"))
+        Assert.Empty(P.Read("V0002"))
+        Program.WaitFor(Function() CLng(P.Server("SELECT COUNT(*) FROM SPLocStockTb WHERE FUSION=1 AND ARTICLE='ART0002' AND ((LOC='V0002' AND QTE_UN_STOCK=30) OR (LOC='V0001' AND QTE_UN_STOCK=-30))")) = 2)
+    End Sub
+End Class
