@@ -310,7 +310,9 @@ QTE:
     ''' Returns to the series prompt and clears the location lock and the cached rows.
     ''' </summary>
     Private Sub InitSaisie()
-        DG.DataSource = Nothing
+        ' The emptied list rather than no source: Mono's grid fails when it takes the focus
+        ' without one.
+        DG.DataSource = TBCHANGELOC
         DvPiece = Nothing
         PIECE = Nothing
         Drs = Nothing
