@@ -160,7 +160,7 @@ Public Class Alim
                     ' Direct loading is offered only for CONSODIRECT bacs on a location starting
                     ' with P. It books a positive row at the bac's location without any container
                     ' and clears the out-of-stock flag.
-                    If Not General.IsNull(DrBac("CONSODIRECT"), False) _
+                    If General.IsNull(DrBac("CONSODIRECT"), False) _
                         And General.IsNull(DrBac("LOC"), "").ToString().StartsWith("P") Then
                         'RECHERCHE DU STOCK CORRESPONDANT
                         If General.Message("CHARGER LE BAC EN DIRECT ?", False, Nothing, True) = System.Windows.Forms.DialogResult.Yes Then

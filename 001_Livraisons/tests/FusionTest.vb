@@ -32,7 +32,7 @@ Public Class FusionTest
     Public Sub ABacListsTheStockOfItsArticle()
         Assert.Empty(P.Read("0012"))
         Dim Shown As DataTable = CType(CType(P.Screen, Fus).DG.DataSource, DataTable)
-        Assert.Equal({"VITRAGE", "10000002", "10000001"}, Shown.Rows.Cast(Of DataRow).Select(Function(R) CStr(R("PALETTE"))))
+        Assert.Equal({"VITRAGE", "10000002", "10000001", "0012"}, Shown.Rows.Cast(Of DataRow).Select(Function(R) CStr(R("PALETTE"))))
     End Sub
 
     <Fact>

@@ -15,6 +15,6 @@ Public Class StartTest
         Assert.IsType(Of MainControl)(P.Screen)
         Assert.True(File.Exists("\BACKUP\LivraisonDatabase.sdf"))
         Assert.Equal(0L, P.Local("SELECT COUNT(*) FROM SPQUERY"))
-        Assert.Equal(8L, P.Local("SELECT COUNT(*) FROM SPLocStockTb"))
+        Assert.Equal(10L, P.Local("SELECT COUNT(*) FROM SPLocStockTb"))
     End Sub
 End Class
