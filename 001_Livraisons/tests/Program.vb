@@ -29,7 +29,7 @@ Public Class Program
         Dim Config As String = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
         File.WriteAllText(Config, Regex.Replace(File.ReadAllText(Config), "Data Source=127\.0\.0\.1(,\d+)?;", "Data Source=127.0.0.1," & _Port & ";"))
         System.Configuration.ConfigurationManager.RefreshSection("connectionStrings")
-        File.Delete("\BACKUP\LivraisonDatabase.sdf")
+        If File.Exists("\BACKUP\LivraisonDatabase.sdf") Then File.Delete("\BACKUP\LivraisonDatabase.sdf")
         Console.SetIn(Scanner)
         Dim Ui As New Thread(AddressOf Livraisons.Main.Main)
         Ui.SetApartmentState(ApartmentState.STA)
