@@ -81,7 +81,7 @@ Module General
     ''' </summary>
     Public Function Message(ByVal Text As String, Optional ByVal Ok As Boolean = True, Optional ByVal Title As String = Nothing, Optional ByVal ValidOnScan As Boolean = True) As DialogResult
         Dim d As New MessageD(AddressOf MessageF)
-        Message = CInt(CType(_Main, Control).Invoke(d, New String() {Text, CStr(Ok), Title, CStr(False)}))
+        Message = CInt(CType(_Main, Control).Invoke(d, New String() {Text, CStr(Ok), Title, CStr(ValidOnScan)}))
     End Function
 
     Private Function MessageF(ByVal Text As String, ByVal Ok As String, ByVal Title As String, ByVal ValidOnScan As String) As DialogResult

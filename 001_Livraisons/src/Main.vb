@@ -171,6 +171,14 @@ Public Class Main
         End If
     End Sub
     ''' <summary>
+    ''' Keys go to Main_KeyDown before any control sees them, as on the terminal: here the focused
+    ''' grid would take them for its cell editing, and buttons the arrows for focus moves.
+    ''' </summary>
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
+        Main_KeyDown(Me, New KeyEventArgs(keyData))
+        Return True
+    End Function
+    ''' <summary>
     ''' One handler serves every screen. On the main menu the button name picks the screen;
     ''' elsewhere only BtnSortie, which returns to the menu, does anything.
     ''' </summary>

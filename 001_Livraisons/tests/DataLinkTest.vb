@@ -40,7 +40,7 @@ Public Class DataLinkTest
         Program.WaitFor(Function() General.Ds.OpenConnection)
         P.Key(Keys.Escape)
         P.Tap(Menu.Button1)
-        Assert.Equal(1L, P.Server("SELECT COUNT(*) FROM SPLocStockTb WHERE PALETTE='10000001' AND ISRETOUR=1 AND QTE_UN_STOCK=3"))
+        Assert.Equal(General.Ds.Ip, P.Server("SELECT TERMINAL FROM SPLocStockTb WHERE PALETTE='10000001' AND ISRETOUR=1 AND QTE_UN_STOCK=3"))
         Assert.Equal(0L, P.Local("SELECT COUNT(*) FROM SPLocStockTb WHERE ISNEW=1"))
     End Sub
 

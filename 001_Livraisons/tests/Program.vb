@@ -85,10 +85,30 @@ Public Class Program
         Return Drive(Sub() General._Main.TreatScan(Code), True, Answers)
     End Function
 
-    ''' <summary>A key pressed on the terminal, raised on the form as WinForms raises it.</summary>
+    ''' <summary>
+    ''' A key pressed on the terminal: a key-down message for the focused control, preprocessed
+    ''' and then dispatched as the message loop does.
+    ''' </summary>
     Public Function Key(ByVal Code As Keys, ParamArray Answers As String()) As List(Of String)
-        Dim OnKeyDown = GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Return Drive(Sub() OnKeyDown.Invoke(General._Main, {New KeyEventArgs(Code)}), True, Answers)
+        Return Drive(Sub() Press(General._Main, Code), True, Answers)
+    End Function
+
+    Private Shared Sub Press(ByVal Window As Form, ByVal Code As Keys)
+        Dim Target As Control = Focused(Window)
+        Dim Msg As System.Windows.Forms.Message = System.Windows.Forms.Message.Create(Target.Handle, &H100, New IntPtr(Code), IntPtr.Zero)
+        If Not Target.PreProcessMessage(Msg) Then
+            GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Target, {Msg})
+        End If
+    End Sub
+
+    ''' <summary>The focused control under Parent, or Parent itself.</summary>
+    Private Shared Function Focused(ByVal Parent As Control) As Control
+        For Each Child As Control In Parent.Controls
+            If Child.Focused Then Return Child
+            Dim Inner As Control = Focused(Child)
+            If Inner IsNot Child Then Return Inner
+        Next
+        Return Parent
     End Function
 
     Public Function Tap(ByVal Target As Button, ParamArray Answers As String()) As List(Of String)
@@ -104,8 +124,9 @@ Public Class Program
 
     ''' <summary>
     ''' Runs Action (on the UI thread, or on a thread of its own as the program's threads do) and
-    ''' answers each dialog it opens with the next answer: OK, Yes or No for a message (OK by
-    ''' default), a text or Cancel for an input (Cancel by default). Returns the dialogs' texts.
+    ''' answers each dialog it opens with the next answer: OK, Yes or No (its buttons) or Enter or
+    ''' Escape (keys) for a message (OK by default), a text or Cancel for an input (Cancel by
+    ''' default). Returns the dialogs' texts.
     ''' </summary>
     Public Function Drive(ByVal Action As Action, ByVal OnUi As Boolean, ByVal Answers As String()) As List(Of String)
         Dim Seen As New List(Of String)
@@ -131,7 +152,13 @@ Public Class Program
                 Index += 1
                 General._Main.Invoke(Sub()
                                          Seen.Add(Box.Label1.Text)
-                                         If Answer = "No" Then Box.BtnNo.PerformClick() Else If Box.BtnOK.Visible Then Box.BtnOK.PerformClick() Else Box.BtnYes.PerformClick()
+                                         If Answer = "Enter" Or Answer = "Escape" Then
+                                             Press(Box, If(Answer = "Enter", Keys.Enter, Keys.Escape))
+                                         ElseIf Answer = "No" Then
+                                             Box.BtnNo.PerformClick()
+                                         Else
+                                             If Box.BtnOK.Visible Then Box.BtnOK.PerformClick() Else Box.BtnYes.PerformClick()
+                                         End If
                                      End Sub)
                 WaitFor(Function() General.Messa IsNot Box)
             ElseIf Inp IsNot Nothing AndAlso CBool(General._Main.Invoke(Function() Inp.Visible)) Then

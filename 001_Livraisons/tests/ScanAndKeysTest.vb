@@ -52,8 +52,9 @@ Public Class ScanAndKeysTest
 
     <Fact>
     Public Sub TheQuitQuestionAnsweredNoKeepsTheProgram()
-        Dim Seen As List(Of String) = P.Tap(CType(P.Screen, MainControl).BtnSortie, "No")
-        Assert.Equal({"Etes vous certain(e) de vouloir quitter l'application ? "}, Seen)
+        Dim Question As String = "Etes vous certain(e) de vouloir quitter l'application ? "
+        Assert.Equal({Question}, P.Tap(CType(P.Screen, MainControl).BtnSortie, "No"))
+        Assert.Equal({Question}, P.Tap(CType(P.Screen, MainControl).BtnSortie, "Escape"))
         Assert.True(CBool(General._Main.Invoke(Function() General._Main.Visible)))
     End Sub
 

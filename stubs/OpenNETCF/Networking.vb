@@ -66,7 +66,8 @@ Namespace OpenNETCF.Net
         Public Shared Function GetAdapters() As AdapterCollection
             Dim Adapters As New AdapterCollection
             For Each Nic As NetworkInterface In NetworkInterface.GetAllNetworkInterfaces
-                If Nic.NetworkInterfaceType <> NetworkInterfaceType.Loopback Then Adapters.Add(New Adapter(Nic))
+                ' The adapters that are up, as the terminal lists its working ones.
+                If Nic.NetworkInterfaceType <> NetworkInterfaceType.Loopback And Nic.OperationalStatus = OperationalStatus.Up Then Adapters.Add(New Adapter(Nic))
             Next
             Return Adapters
         End Function
