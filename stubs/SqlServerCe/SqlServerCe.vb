@@ -200,31 +200,26 @@ Namespace System.Data.SqlServerCe
             Return Inner.CreateParameter
         End Function
 
-        Protected Overrides Function ExecuteDbDataReader(ByVal behavior As CommandBehavior) As DbDataReader
+        ''' <summary>Runs the translated statement; SQLite's errors come out as SqlCeException.</summary>
+        Private Function Run(Of T)(ByVal Action As Func(Of T)) As T
             Inner.CommandText = Translate()
             Try
-                Return Inner.ExecuteReader(behavior)
+                Return Action()
             Catch ex As SqliteException
                 Throw New SqlCeException(ex)
             End Try
+        End Function
+
+        Protected Overrides Function ExecuteDbDataReader(ByVal behavior As CommandBehavior) As DbDataReader
+            Return Run(Function() Inner.ExecuteReader(behavior))
         End Function
 
         Public Overrides Function ExecuteNonQuery() As Integer
-            Inner.CommandText = Translate()
-            Try
-                Return Inner.ExecuteNonQuery
-            Catch ex As SqliteException
-                Throw New SqlCeException(ex)
-            End Try
+            Return Run(Function() Inner.ExecuteNonQuery)
         End Function
 
         Public Overrides Function ExecuteScalar() As Object
-            Inner.CommandText = Translate()
-            Try
-                Return Inner.ExecuteScalar
-            Catch ex As SqliteException
-                Throw New SqlCeException(ex)
-            End Try
+            Return Run(Function() Inner.ExecuteScalar)
         End Function
 
         ''' <summary>The table named by a TableDirect command, open for inserts.</summary>
