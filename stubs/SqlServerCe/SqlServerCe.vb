@@ -224,7 +224,7 @@ Namespace System.Data.SqlServerCe
 
         ''' <summary>The table named by a TableDirect command, open for inserts.</summary>
         Public Function ExecuteResultSet(ByVal Options As ResultSetOptions) As SqlCeResultSet
-            Dim Columns As New DataTable
+            Dim Columns As DataTable
             Using Reader As DbDataReader = ExecuteReader(CommandBehavior.SchemaOnly)
                 Columns = Reader.GetSchemaTable
             End Using
