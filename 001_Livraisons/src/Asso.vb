@@ -56,6 +56,7 @@ Public Class Asso
                     ' The lot always lands on row 0. A second lot scan overwrites that row's lot
                     ' and queues another print command for the same container.
                     TBCHANGELOC.Rows(0).Item("LOC") = Value
+                    DG.Refresh()
 
                     Dim DR As DataRow = General.Ds.Tables("SPQUERY").Table.NewRow
                     DR.Item("QUERY") = "EXEC [SPCBPALETTESPrintETIQUMAG] '" + TBCHANGELOC.Rows(0).Item("PALETTE") + "','" + TBCHANGELOC.Rows(0).Item("LOC") + "'"

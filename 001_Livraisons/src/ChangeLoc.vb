@@ -165,6 +165,7 @@ LRefresh:       Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='"
                             End If
                         End If
                     Next
+                    DG.Refresh()
                     Drs = Nothing
                     LblStat.Text = "CODE CONTENANT"
                     ' Trims the list to 25 rows. From position 25 downward, it removes rows that

@@ -404,9 +404,9 @@ FillFromCe:
                 Rs.Close()
                 Rs.Dispose()
                 RdCe.Dispose()
-                D.Table.Rows.Clear()
-                D.Table.AcceptChanges()
-                Da.Fill(D.Table)
+                Tbl.Rows.Clear()
+                Tbl.AcceptChanges()
+                Da.Fill(Tbl)
             End If
             If Me._LockTable <> TableName Then
                 D.Table = Tbl

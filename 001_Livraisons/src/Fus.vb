@@ -247,6 +247,7 @@ Fin:
                             DrNew("QTE") = Drs(i)("QTE_UN_STOCK")
                             TBAJUST.Rows.Add(DrNew)
                         Next
+                        DG.DataSource = TBAJUST
                         DG.Select(0)
                     End If
                 End If

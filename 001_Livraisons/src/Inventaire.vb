@@ -72,7 +72,8 @@ Reccom:
                 Dr("ISMODIFIED") = False
                 Det.Rows.Add(Dr)
                 General.Ds.SaveDataRow(Dr, False)
-                AddLine(Value, CDec(Qte))
+                ' A count the server refuses is deleted by SaveDataRow.
+                If Dr.RowState <> DataRowState.Deleted And Dr.RowState <> DataRowState.Detached Then AddLine(Value, CDec(Qte))
             ElseIf ((Value.Length >= 7 And Value.Length <= 9) Or (Value.Length = 5 And Not Value.StartsWith("V"))) And Not IsNumeric(Value) Then
                 ' Location codes as LOCALISATION reads them.
                 If Value.Length = 7 And Not Value = "SHUTTLE" And Value.IndexOf("-") = -1 Then

@@ -161,7 +161,6 @@ Public Class Main
                 AddRemoveControl(MainC, Nothing, Nothing, Nothing)
             End If
         ElseIf e.Modifiers = Keys.Control And e.KeyCode = Keys.F4 Then
-            Scan.Dispose()
             Me.Close()
         Else
             CType(PnlMain.Controls(0), IScanable).KeyDownMain(sender, e)

@@ -26,22 +26,28 @@ Public Class DataLinkTest
     End Sub
 
     <Fact>
-    Public Sub AMoveMadeWhileTheServerIsStoppedGoesAtTheNextSave()
+    Public Sub AMoveMadeWhileTheServerIsStoppedGoesOnceAtTheNextSave()
         P.StopServer()
         Try
             Assert.StartsWith("LA CONNECTION EST FERMEE !", Assert.Single(P.Tap(Menu.Button1)))
+            Assert.Equal(10L, P.Local("SELECT COUNT(*) FROM SPLocStockTb"))
             P.Key(Keys.F6)
             P.Read("10000001", "3")
             Assert.Equal(1L, P.Local("SELECT COUNT(*) FROM SPLocStockTb WHERE PALETTE='10000001' AND ISNEW=1 AND ISRETOUR=1"))
         Finally
             P.StartServer()
         End Try
-        ' The connection pool waits a few seconds after a failure before it tries again.
         Program.WaitFor(Function() General.Ds.OpenConnection)
+        ' Terminer (CONSOMMATION) sends it; a restart then loads the local database, and "I" saves again.
         P.Key(Keys.Escape)
+        P.Key(Keys.F3)
+        P.Read("GC2600000001")
+        P.Tap(CType(P.Screen, Consom).BtnTerm)
+        Program.WaitFor(Function() CLng(P.Local("SELECT COUNT(*) FROM SPLocStockTb WHERE ISNEW=1")) = 0, 10)
+        P.Key(Keys.Escape)
+        P.Drive(Sub() General.Ds.LoadData(True, False), False, {})
         P.Tap(Menu.Button1)
-        Assert.Equal(General.Ds.Ip, P.Server("SELECT TERMINAL FROM SPLocStockTb WHERE PALETTE='10000001' AND ISRETOUR=1 AND QTE_UN_STOCK=3"))
-        Assert.Equal(0L, P.Local("SELECT COUNT(*) FROM SPLocStockTb WHERE ISNEW=1"))
+        Assert.Equal(1L, P.Server("SELECT COUNT(*) FROM SPLocStockTb WHERE PALETTE='10000001' AND ISRETOUR=1 AND QTE_UN_STOCK=3 AND TERMINAL='" & General.Ds.Ip & "'"))
     End Sub
 
     <Fact>
@@ -56,11 +62,14 @@ Public Class DataLinkTest
     <Fact>
     Public Sub ALineTheServerRefusesIsShownAndDropped()
         P.Key(Keys.F7)
-        P.Read("A01-001")
-        Dim Seen As List(Of String) = P.Read("10000001", "-1")
+        P.Read("B02-001")
+        P.Read("10000003", "9")
+        Dim Seen As List(Of String) = P.Read("10000005", "-1")
         Assert.Equal(2, Seen.Count)
         Assert.StartsWith("INVENTAIRE STOCK NEGATIF", Seen(1))
-        Assert.Empty(P.Rows("SPINVENTDET", "PALETTE='10000001'"))
-        Assert.Equal(0L, P.Server("SELECT COUNT(*) FROM SPINVENTDET"))
+        Assert.Empty(P.Rows("SPINVENTDET", "PALETTE='10000005'"))
+        Assert.Equal(1L, P.Local("SELECT COUNT(*) FROM SPINVENTDET WHERE PALETTE='10000003'"))
+        Assert.Equal({"10000003"}, CType(CType(P.Screen, Inventaire).DG.DataSource, DataTable).Rows.Cast(Of DataRow).Select(Function(R) CStr(R("PALETTE"))))
+        Assert.Equal(1L, P.Server("SELECT COUNT(*) FROM SPINVENTDET"))
     End Sub
 End Class

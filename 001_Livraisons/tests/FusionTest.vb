@@ -38,6 +38,7 @@ Public Class FusionTest
     <Fact>
     Public Sub AnArticleMovedFromOneVLocationToAnother()
         Assert.Empty(P.Read("V0001"))
+        Assert.Equal({"ART0002"}, CType(CType(P.Screen, Fus).DG.DataSource, DataTable).Rows.Cast(Of DataRow).Select(Function(R) CStr(R("ARTICLE"))))
         Assert.Empty(P.Read("ART0002"))
         Assert.Empty(P.Read("V0002"))
         Program.WaitFor(Function() CLng(P.Server("SELECT COUNT(*) FROM SPLocStockTb WHERE FUSION=1 AND ARTICLE='ART0002' AND ((LOC='V0002' AND QTE_UN_STOCK=30) OR (LOC='V0001' AND QTE_UN_STOCK=-30))")) = 2)

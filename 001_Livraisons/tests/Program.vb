@@ -44,11 +44,9 @@ Public Class Program
         _Port = CInt(_Server.StandardOutput.ReadLine.Split(":"c).Last)
     End Sub
 
-    ''' <summary>Stops the server; the connections the program keeps in its pool are gone with it.</summary>
     Public Sub StopServer()
         _Server.Kill()
         _Server.WaitForExit()
-        System.Data.SqlClient.SqlConnection.ClearAllPools()
     End Sub
 
     ''' <summary>

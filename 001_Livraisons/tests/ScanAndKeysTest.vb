@@ -51,11 +51,16 @@ Public Class ScanAndKeysTest
     End Sub
 
     <Fact>
-    Public Sub TheQuitQuestionAnsweredNoKeepsTheProgram()
+    Public Sub TheQuitQuestionAnsweredNoKeepsTheProgramAndItsScanner()
         Dim Question As String = "Etes vous certain(e) de vouloir quitter l'application ? "
         Assert.Equal({Question}, P.Tap(CType(P.Screen, MainControl).BtnSortie, "No"))
         Assert.Equal({Question}, P.Tap(CType(P.Screen, MainControl).BtnSortie, "Escape"))
+        Assert.Equal({Question}, P.Key(Keys.Control Or Keys.F4, "No"))
         Assert.True(CBool(General._Main.Invoke(Function() General._Main.Visible)))
+        P.Key(Keys.F1)
+        General._Main.Invoke(Sub() CType(P.Screen, ChangeLoc).TBCHANGELOC.Clear())
+        Program.Scanner.Push("10000001")
+        Program.WaitFor(Function() Pending.Contains("10000001"), 10)
     End Sub
 
     <Fact>

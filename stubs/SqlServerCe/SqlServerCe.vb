@@ -321,6 +321,30 @@ Namespace System.Data.SqlServerCe
                 MyBase.SelectCommand = value
             End Set
         End Property
+
+        ''' <summary>A row inserted takes the identity the database gave it.</summary>
+        Protected Overrides Sub OnRowUpdated(ByVal value As RowUpdatedEventArgs)
+            If value.StatementType = StatementType.Insert AndAlso value.Status = UpdateStatus.Continue Then
+                Dim Con As SqliteConnection = CType(value.Command.Connection, SqlCeConnection).Inner
+                Dim Identity As Object
+                Using Cmd As New SqliteCommand("SELECT last_insert_rowid()", Con)
+                    Identity = Cmd.ExecuteScalar
+                End Using
+                ' The identity column is the one the table's schema marks auto-increment.
+                Using Cmd As New SqliteCommand(SelectCommand.Translate, Con), Reader As SqliteDataReader = Cmd.ExecuteReader(CommandBehavior.SchemaOnly Or CommandBehavior.KeyInfo)
+                    For Each Field As DataRow In Reader.GetSchemaTable.Rows
+                        Dim Col As DataColumn = value.Row.Table.Columns(CStr(Field("ColumnName")))
+                        If CBool(Field("IsAutoIncrement")) AndAlso Col IsNot Nothing Then
+                            Dim WasReadOnly As Boolean = Col.ReadOnly
+                            Col.ReadOnly = False
+                            value.Row(Col) = Identity
+                            Col.ReadOnly = WasReadOnly
+                        End If
+                    Next
+                End Using
+            End If
+            MyBase.OnRowUpdated(value)
+        End Sub
     End Class
 
     Public Class SqlCeCommandBuilder
