@@ -325,13 +325,12 @@ Namespace System.Data.SqlServerCe
         ''' <summary>A row inserted takes the identity the database gave it.</summary>
         Protected Overrides Sub OnRowUpdated(ByVal value As RowUpdatedEventArgs)
             If value.StatementType = StatementType.Insert AndAlso value.Status = UpdateStatus.Continue Then
-                Dim Con As SqliteConnection = CType(value.Command.Connection, SqlCeConnection).Inner
                 Dim Identity As Object
-                Using Cmd As New SqliteCommand("SELECT last_insert_rowid()", Con)
+                Using Cmd As New SqlCeCommand("SELECT last_insert_rowid()", SelectCommand.Connection)
                     Identity = Cmd.ExecuteScalar
                 End Using
                 ' The identity column is the one the table's schema marks auto-increment.
-                Using Cmd As New SqliteCommand(SelectCommand.Translate, Con), Reader As SqliteDataReader = Cmd.ExecuteReader(CommandBehavior.SchemaOnly Or CommandBehavior.KeyInfo)
+                Using Reader As DbDataReader = SelectCommand.ExecuteReader(CommandBehavior.SchemaOnly Or CommandBehavior.KeyInfo)
                     For Each Field As DataRow In Reader.GetSchemaTable.Rows
                         Dim Col As DataColumn = value.Row.Table.Columns(CStr(Field("ColumnName")))
                         If CBool(Field("IsAutoIncrement")) AndAlso Col IsNot Nothing Then
