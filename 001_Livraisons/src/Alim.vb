@@ -434,8 +434,8 @@ Qt2:
                         Loop
 
                     Else ' CONSOMMATION TOTALE DU STOCK
-                        ' QTE takes the container's full stock as text.
-                        QTE = CType(Drs(0)("QTE_UN_STOCK"), Integer)
+                        ' QTE takes the container's full stock as text, decimals included.
+                        QTE = CDbl(Drs(0)("QTE_UN_STOCK"))
                         If General.Message("CONFIRMEZ VOUS CONSOMMER TOUTE LA QUANTITE " & QTE & " ?", False, Nothing, False) = System.Windows.Forms.DialogResult.No Then
                             GoTo Qt2
                         Else
@@ -499,13 +499,14 @@ Qt2:
                 End If
                 Dim Conso As Boolean = False
                 If Not DrBac Is Nothing Then
-                    ' Direct consumption needs both flags on the bac. CONSODIRECT alone only
+                    ' Direct consumption needs both flags off on the bac. CONSODIRECT alone only
                     ' enables the direct-load offer at the bac scan.
                     If Not General.IsNull(DrBac("CONSODIRECT"), False) And Not General.IsNull(DrBac("ALIMSSENS"), False) Then
                         Conso = True
                     End If
                 End If
-                If Conso Then
+                ' A glazing location takes the positive row instead, below.
+                If Conso And _LockVitr = String.Empty Then
                     'EXISTE T-IL UNE LOCALISATION SUR LA PISTE DU BAC SINON LE JETTER
                     If IsDBNull(DrBac("LOC")) Then
                         General.Message("LE BAC N'A PAS DE LOCALISATION OU IL DEVRAIT ETRE COCHE CONSO DIRECTE !" & vbCrLf & "SAISIE ANNULEE", True, Nothing, True)

@@ -54,6 +54,7 @@ LRefresh:       Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='"
                 Drs = General.Ds.Tables("PALETTESLIVR").Table.Select("CB=" & Value)
                 If Drs.Count = 0 Then
                     General.Message("LE CODE CARTON N'EST PAS RECONNU OU DEJA ATTRIBUE !", True, Nothing, True)
+                    Drs = Nothing
                 Else
                     Dim dr As DataRow = TBCHANGELOC.NewRow
                     dr("ARTICLE") = ""
@@ -82,14 +83,14 @@ LRefresh:       Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='"
                     ' the last item scanned.
                     Dim drPals() As DataRow = TBCHANGELOC.Select("LOC=''")
                     Dim Msg As String = Nothing
-                    Dim ArticlesOk As String = String.Empty
+                    Dim ArticlesOk As String = "|"
                     For i As Integer = 0 To drPals.Count - 1
 
                         ' Cartons (10 characters) skip the occupied-location check.
                         If Not drPals(i)("PALETTE").ToString.Length = 10 Then
                             ' ArticlesOk is a "|"-separated list, so each article is checked
                             ' against the location only once.
-                            If Not ArticlesOk.IndexOf(drPals(i)("ARTICLE").ToString & "|") <> -1 Then
+                            If Not ArticlesOk.IndexOf("|" & drPals(i)("ARTICLE").ToString & "|") <> -1 Then
                                 Dim Qte As DataRow() = General.Ds.Tables("SPLocStockTb").Table.Select("LOC='" & Value.ToString & "' AND ARTICLE<>'" & drPals(i)("ARTICLE").ToString.Replace("'", "''") & "' AND ISNEW=0")
                                 If Qte.Count > 0 Then
                                     If Msg = Nothing Then
@@ -147,6 +148,7 @@ LRefresh:       Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='"
                                 dr("LOC") = Value
                                 dr("ISMODIFIED") = True
                                 dr("ISNEW") = True
+                                General.Ds.Tables("SPLocStockTb").Table.Rows.Add(dr)
                                 General.Ds.SaveDataRow(dr, False)
                             End If
                             drPals(i)("LOC") = Value

@@ -96,7 +96,7 @@ SAISIE_ENTIERE:
                             GoTo SAISIE_ENTIERE
                         End If
                     Else
-                        Qte = CInt(Drs(0)("QTE_UN_STOCK"))
+                        Qte = CDbl(Drs(0)("QTE_UN_STOCK"))
                         If General.Message("CONFIRMEZ VOUS CONSOMMER TOUTE LA QUANTITE " + Qte + " ?", False, Nothing, False) = DialogResult.No Then GoTo SAISIE_ENTIERE
                         OK = True
                     End If

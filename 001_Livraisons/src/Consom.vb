@@ -128,7 +128,7 @@ CONSIGNE_HS:
                         If Qte = "" Then GoTo CONSIGNE_HS
                         If Not IsNumeric(Qte) Then GoTo CONSIGNE_HS
                     Else
-                        Qte = CInt(Drs(0).Item("QTE_UN_STOCK"))
+                        Qte = CDbl(Drs(0).Item("QTE_UN_STOCK"))
                         If General.Message("CONFIRMEZ VOUS CONSOMMER TOUTE LA QUANTITE " & Qte & " ?", False, Nothing, False) = Windows.Forms.DialogResult.No Then
                             GoTo CONSIGNE_HS
                         Else
@@ -258,7 +258,8 @@ QTE:
                         End If
                     Next
 
-                    If PASHUT Then
+                    ' The button sends the series' needs, so it needs a series.
+                    If PASHUT And Not PIECE = Nothing Then
                         BtnShuttle.Visible = True
                         BtnShuttle.Tag = Value
                     Else
@@ -278,7 +279,7 @@ QTE:
                 Dim DrCB As DataRow = Drs(0)
 
                 Drs = Ds.Tables("SPPISTOLPRD").Table.Select("PIECE='" + PIECE + "' AND ARTICLE='" + _
-                Drs(0).Item("ARTICLE") + "'")
+                Drs(0).Item("ARTICLE").ToString.Replace("'", "''") + "'")
                 If Drs.Count = 0 Then
                     General.Message("L'ARTICLE N'EST PAS DANS LA COMMANDE !", True, Nothing, True)
                     Return
@@ -405,13 +406,13 @@ QTE:
                 ' scanned as if read.
                 If DG.DataSource Is DvPiece Then
                     If Row >= 0 And Row < DvPiece.Count Then
-                        Label2.Text = DvPiece.Item(Row).Item("LIBELLE")
+                        Label2.Text = General.IsNull(DvPiece.Item(Row).Item("LIBELLE"), "")
                         Scan(DvPiece.Item(Row).Item("ARTICLE"))
                     End If
                 End If
             End If
         Catch ex As Exception
-
+            General.Message(ex.Message, True, Nothing, True)
         End Try
     End Sub
 

@@ -138,6 +138,8 @@ Partial Public Class DataLink
         ConCe = New System.Data.SqlServerCe.SqlCeConnection("Data Source=\BACKUP\LivraisonDatabase.sdf")
 
         ThreadConnectBase = New Threading.Thread(AddressOf TestConnectBase)
+        ' It loops for good, so it must not keep the program alive once its window is closed.
+        ThreadConnectBase.IsBackground = True
         ThreadConnectBase.Start()
         UpdateBase()
         AddHandler ConSQL.StateChange, AddressOf Con_StateChange
@@ -230,7 +232,7 @@ Partial Public Class DataLink
         Dim New_Row As DataRow
         Dim J As Integer
         Dim K As Integer
-        Dim Con As SqlClient.SqlConnection
+        Dim Con As SqlClient.SqlConnection = Nothing
         Dim Cmd As SqlClient.SqlCommand
         Dim Dr As SqlClient.SqlDataReader
         Try
@@ -254,6 +256,8 @@ Partial Public Class DataLink
             Return False
         Catch ex As Exception
             Return False
+        Finally
+            If Not Con Is Nothing Then Con.Close()
         End Try
         Try
             Rows = Tables("SPLocStockTb").Table.Select(Champ & "='" & If(Code, "").Replace("'", "''") & "' AND ISNEW=0")
@@ -489,6 +493,7 @@ Reload:
     Sub StartConnect()
         If (Me.Th Is Nothing) And (ConSQL.State <> ConnectionState.Open) Then
             Me.Th = New Threading.Thread(AddressOf CheckConnection)
+            Me.Th.IsBackground = True
             Me.Th.Start()
         End If
     End Sub
@@ -691,7 +696,7 @@ SaveCe:
                 If Me.ConSQL.State = ConnectionState.Open And ToCe = False Then
                     _SaveAdded = True
                     If ThSave Is Nothing Then
-                        ThSave = New System.Threading.Thread(AddressOf SaveData)
+                        ThSave = New System.Threading.Thread(AddressOf SaveDataOnMain)
                         ThSave.Start()
                     End If
                 End If
@@ -703,10 +708,19 @@ SaveCe:
         If Me.ConSQL.State = ConnectionState.Open And _SaveAdded = False Then
             _SaveAdded = True
             If ThSave Is Nothing Then
-                ThSave = New System.Threading.Thread(AddressOf SaveData)
+                ThSave = New System.Threading.Thread(AddressOf SaveDataOnMain)
                 ThSave.Start()
             End If
         End If
+    End Sub
+
+    Private Delegate Function SaveDataD() As Boolean
+    ''' <summary>
+    ''' SaveData started by SaveDataRow or SaveServer runs on the main thread, as SaveDataRow and the
+    ''' screens do, so that they never use the connection and the tables at the same time.
+    ''' </summary>
+    Private Sub SaveDataOnMain()
+        _Main.Invoke(New SaveDataD(AddressOf SaveData))
     End Sub
 
     Private Function SaveData() As Boolean
@@ -978,66 +992,70 @@ Error2:
         Dim Rows() As DataRow
         If _Loading = False Then
             _Loading = True
-            RaiseEvent UpdateDone("StartLoad")
-            If FromCe Then
-                FillDataTable("SPLocStockTb", "SELECT * FROM SPLocStockTb", FromCe)
-                General.Ds.Tables("SPLocStockTb").Table.Columns("TYP").AllowDBNull = True
+            Try
+                RaiseEvent UpdateDone("StartLoad")
+                If FromCe Then
+                    FillDataTable("SPLocStockTb", "SELECT * FROM SPLocStockTb", FromCe)
+                    General.Ds.Tables("SPLocStockTb").Table.Columns("TYP").AllowDBNull = True
 
 
-                FillDataTable("ARTICLE", "SELECT * FROM ARTICLE", FromCe)
-                FillDataTable("SPBACSTOCK", "SELECT * FROM SPBACSTOCK", FromCe)
-                FillDataTable("SPPISTOLPRD", "SELECT * FROM SPPISTOLPRD", FromCe)
+                    FillDataTable("ARTICLE", "SELECT * FROM ARTICLE", FromCe)
+                    FillDataTable("SPBACSTOCK", "SELECT * FROM SPBACSTOCK", FromCe)
+                    FillDataTable("SPPISTOLPRD", "SELECT * FROM SPPISTOLPRD", FromCe)
 
-                FillDataTable("SPINVENT", "SELECT * FROM SPINVENT", FromCe)
-                FillDataTable("SPINVENTDET", "SELECT * FROM SPINVENTDET", FromCe)
-                FillDataTable("SPQUERY", "SELECT * FROM SPQUERY", FromCe)
-                FillDataTable("PALETTESLIVR", "SELECT * FROM PALETTESLIVR", FromCe)
-                StartConnect()
-            Else
-                If Save Then
-                    If _Saving = False Then
-                        If SaveData() = False Then
-                            _Loading = False
-                            Exit Sub
+                    FillDataTable("SPINVENT", "SELECT * FROM SPINVENT", FromCe)
+                    FillDataTable("SPINVENTDET", "SELECT * FROM SPINVENTDET", FromCe)
+                    FillDataTable("SPQUERY", "SELECT * FROM SPQUERY", FromCe)
+                    FillDataTable("PALETTESLIVR", "SELECT * FROM PALETTESLIVR", FromCe)
+                    StartConnect()
+                Else
+                    If Save Then
+                        If _Saving = False Then
+                            If SaveData() = False Then
+                                _Loading = False
+                                Exit Sub
+                            End If
                         End If
                     End If
-                End If
-                Do Until _Saving = False
-                    Thread.Sleep(1000)
-                Loop
-                General.Ds.ReplaceBase()
-                RaiseEvent UpdateDone("StartLoad")
-                FillDataTable("SPLocStockTb", "SELECT [ARTICLE],[PALETTE],[LOC],[QTE_UN_STOCK],[ISMODIFIED],[ISNEW],[REF_INTERNE],[TERM],[FUSION],[ISRETOUR],[TYP],ID FROM [dbo].[SPLocStock]", FromCe)
-                General.Ds.Tables("SPLocStockTb").Table.Columns("TYP").AllowDBNull = True
-                If General.Ds.Tables("SPLocStockTb").Table.Columns.Contains("CB") = False Then
-                    Col = New DataColumn("CB", GetType(Integer))
-                    Col.AutoIncrement = True
-                    General.Ds.Tables("SPLocStockTb").Table.Columns.Add(Col)
-                End If
-
-                FillDataTable("ARTICLE", "SELECT ARTICLE,DESIGNATION,LOCALISATION,FAMILLE FROM ARTICLE WHERE ISNULL(SPGSPALETTE,0)=1", FromCe)
-                FillDataTable("SPBACSTOCK", "SELECT RIGHT('0000' + CONVERT(NVARCHAR,CB),4) CB,ARTICLE,CONSODIRECT,ALIMSSENS,LOC FROM SPBACSTOCK", FromCe)
-                FillDataTable("SPPISTOLPRD", "EXEC SPPISTOLPRD", FromCe)
-
-                FillDataTable("SPINVENT", "SELECT CB,DTINVENT FROM SPINVENT WHERE ISNULL(BLOQUE,0)=0", FromCe)
-                If Tables("SPINVENT").Table.Rows.Count = 1 Then
-                    FillDataTable("SPINVENTDET", "SELECT CBINVENT,ARTICLE,PALETTE,LOC,QTE_UN_STOCK,ECART,0 ISNEW,0 ISMODIFIED FROM SPINVENTDET WHERE CBINVENT=" & Tables("SPINVENT").Table.Rows(0).Item("CB").ToString, FromCe)
-                    Tables("SPINVENTDET").Table.Columns("ISNEW").ReadOnly = False
-                    Tables("SPINVENTDET").Table.Columns("ISMODIFIED").ReadOnly = False
-                    Tables("SPINVENTDET").Table.Columns("ISMODIFIED").AllowDBNull = True
-                Else
-                    If Tables("SPINVENT").Table.Rows.Count = 0 Then
-                        Rows = Tables("SPINVENTDET").Table.Select
-                        For i As Integer = Rows.Count - 1 To 0 Step -1
-                            Rows(i).Delete()
-                            SaveDataRow(Rows(i), True)
-                        Next
+                    Do Until _Saving = False
+                        Thread.Sleep(1000)
+                    Loop
+                    General.Ds.ReplaceBase()
+                    RaiseEvent UpdateDone("StartLoad")
+                    FillDataTable("SPLocStockTb", "SELECT [ARTICLE],[PALETTE],[LOC],[QTE_UN_STOCK],[ISMODIFIED],[ISNEW],[REF_INTERNE],[TERM],[FUSION],[ISRETOUR],[TYP],ID FROM [dbo].[SPLocStock]", FromCe)
+                    General.Ds.Tables("SPLocStockTb").Table.Columns("TYP").AllowDBNull = True
+                    If General.Ds.Tables("SPLocStockTb").Table.Columns.Contains("CB") = False Then
+                        Col = New DataColumn("CB", GetType(Integer))
+                        Col.AutoIncrement = True
+                        General.Ds.Tables("SPLocStockTb").Table.Columns.Add(Col)
                     End If
+
+                    FillDataTable("ARTICLE", "SELECT ARTICLE,DESIGNATION,LOCALISATION,FAMILLE FROM ARTICLE WHERE ISNULL(SPGSPALETTE,0)=1", FromCe)
+                    FillDataTable("SPBACSTOCK", "SELECT RIGHT('0000' + CONVERT(NVARCHAR,CB),4) CB,ARTICLE,CONSODIRECT,ALIMSSENS,LOC FROM SPBACSTOCK", FromCe)
+                    FillDataTable("SPPISTOLPRD", "EXEC SPPISTOLPRD", FromCe)
+
+                    FillDataTable("SPINVENT", "SELECT CB,DTINVENT FROM SPINVENT WHERE ISNULL(BLOQUE,0)=0", FromCe)
+                    If Tables("SPINVENT").Table.Rows.Count = 1 Then
+                        FillDataTable("SPINVENTDET", "SELECT CBINVENT,ARTICLE,PALETTE,LOC,QTE_UN_STOCK,ECART,0 ISNEW,0 ISMODIFIED FROM SPINVENTDET WHERE CBINVENT=" & Tables("SPINVENT").Table.Rows(0).Item("CB").ToString, FromCe)
+                        Tables("SPINVENTDET").Table.Columns("ISNEW").ReadOnly = False
+                        Tables("SPINVENTDET").Table.Columns("ISMODIFIED").ReadOnly = False
+                        Tables("SPINVENTDET").Table.Columns("ISMODIFIED").AllowDBNull = True
+                    Else
+                        If Tables("SPINVENT").Table.Rows.Count = 0 Then
+                            Rows = Tables("SPINVENTDET").Table.Select
+                            For i As Integer = Rows.Count - 1 To 0 Step -1
+                                Rows(i).Delete()
+                                SaveDataRow(Rows(i), True)
+                            Next
+                        End If
+                    End If
+                    FillDataTable("PALETTESLIVR", "SELECT S.CB,S.ARTICLE,S.LOC FROM ET_GLOBAL E INNER JOIN SPCOLISLIVR S ON E.ET_GLOBAL=S.ET_GLOBAL WHERE (E.TYPE='Série' OR E.TYPE='Lancement sous-ensembles') AND ISNULL(S.PREPAR,0)=0", FromCe)
                 End If
-                FillDataTable("PALETTESLIVR", "SELECT S.CB,S.ARTICLE,S.LOC FROM ET_GLOBAL E INNER JOIN SPCOLISLIVR S ON E.ET_GLOBAL=S.ET_GLOBAL WHERE (E.TYPE='Série' OR E.TYPE='Lancement sous-ensembles') AND ISNULL(S.PREPAR,0)=0", FromCe)
-            End If
-            RaiseEvent UpdateDone("EndLoad")
-            _Loading = False
+                RaiseEvent UpdateDone("EndLoad")
+            Finally
+                ' A load that fails part way must not leave the next ones refused.
+                _Loading = False
+            End Try
         End If
     End Sub
 
@@ -1148,7 +1166,7 @@ Error2:
                     ACLineStatus = SystemPowerStatus.ACLineStatus.ToString
                 End If
                 If Convert.ToInt32(GetSystemPowerStatusEx2(SysPsEx2, Convert.ToUInt32(Marshal.SizeOf(SysPsEx2)), False)) = Marshal.SizeOf(SysPsEx2) Then
-                    ACLineStatus = SystemPowerStatus.ACLineStatus
+                    ACLineStatus = SysPsEx2.ACLineStatus
                 End If
                 If ACLineStatus = AC_LINE_ONLINE Then
                     _Personnel = Nothing

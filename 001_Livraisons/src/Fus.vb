@@ -114,8 +114,9 @@ Fin:
                     Exit Sub
                 End If
                 ' The first container scanned is the one emptied; the second must hold the same
-                ' article.
-                If DrSortie Is Nothing Then
+                ' article. The same container again (its row refreshed, or the same row) stays the
+                ' one emptied.
+                If DrSortie Is Nothing OrElse DrSortie.RowState = DataRowState.Detached OrElse Drs(0) Is DrSortie Then
                     TBCHANGELOC.Rows.Clear()
                     Dim i As Integer
                     For i = 0 To Drs.Length - 1
@@ -230,6 +231,7 @@ Fin:
                     DrSortie.Delete()
                     Ds.SaveDataRow(DrSortie, True)
                     Ds.RefreshStock(Value, "LOC")
+                    InitSaisie()
                 Else
                     ' The location is locked before the lookup, so it stays locked even when it
                     ' holds no stock.

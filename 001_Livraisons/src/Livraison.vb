@@ -232,8 +232,8 @@ Public Class Livraison
                                 End If
                             End If
                             ' The stock row is marked LIVR and saved before the delivery line is
-                            ' created. A failure in the block below is only logged and does not
-                            ' undo this save.
+                            ' created. A failure in the block below is logged and shown, and does
+                            ' not undo this save.
                             RowMvt.Item("LOC") = "LIVR"
                             RowMvt.Item("USMODIFICATION") = General.Ds.Personnel
                             RowMvt.Item("DTMODIFICATION") = DateTime.Now
@@ -290,6 +290,7 @@ Public Class Livraison
                                 Row.Item("DTCREATION") = Now
                                 General.Ds.Tables("SPERRLIVR").Table.Rows.Add(Row)
                                 General.Ds.SaveDataRow(Row, True)
+                                General.Message(ex.Message, True, Nothing, True)
                             End Try
                             _DrSechLg = Nothing
 
@@ -392,15 +393,17 @@ Public Class Livraison
 
     Private Sub BtnFin_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BtnFin.Click
         Try
-            If Me.DG.CurrentRowIndex > -1 Then
+            ' The grid's row is a container only while the grid shows the container list.
+            If Me.DG.CurrentRowIndex > -1 And Me.DG.DataSource Is Me.DvCont Then
                 If General.Message("ETES VOUS CERTAIN D'AVOIR TERMINE LE CHARGEMENT " & vbCrLf & Me.DvCont.Item(Me.DG.CurrentRowIndex).Item("CONTAINER").ToString & " ?", False, Nothing, True) = DialogResult.Yes Then
                     ' Plomb is fixed to "???", so the "SANS PLOMB" branch below is never taken
                     ' here. Any non-empty PLOMB closes the container: LoadCont hides it and the
                     ' DrCont setter refuses it.
                     Dim Plomb As String = "???"
                     If Plomb = "Cancel" Then Exit Sub
-                    ' Rows are matched on SPCONTAINER alone, across every CBET.
-                    Dim Rows As DataRow() = General.Ds.Tables("GCLG_PALETTE").Table.Select("SPCONTAINER='" & Me.DvCont.Item(Me.DG.CurrentRowIndex).Item("CONTAINER").ToString & "'")
+                    ' Rows are matched on SPCONTAINER within the container's order (CBET): names are
+                    ' numbered per order.
+                    Dim Rows As DataRow() = General.Ds.Tables("GCLG_PALETTE").Table.Select("SPCONTAINER='" & Me.DvCont.Item(Me.DG.CurrentRowIndex).Item("CONTAINER").ToString & "' AND CBET=" & Me.DvCont.Item(Me.DG.CurrentRowIndex).Item("CBET").ToString)
                     General.Ds.Tables("GCLG_PALETTE").Table.Columns("MOD").ReadOnly = False
                     General.Ds.Tables("GCLG_PALETTE").Table.Columns("LOC").ReadOnly = False
                     Dim I As Integer
@@ -642,7 +645,7 @@ Public Class Livraison
                 ' Setting DrCont opens the container's lines, so the filter set next only applies
                 ' to DvCont and not to the grid.
                 If Me.DvCont.Count > 0 Then DrCont = Me.DvCont.Item(0)
-                Me.DvCont.RowFilter = "CBET=" & CBET.ToString & " AND PLOMB=''"
+                Me.DvCont.RowFilter = "CBET=" & CBET.ToString & " AND ISNULL(PLOMB,'')=''"
             End If
         Catch ex As Exception
             Dim Row As System.Data.DataRow = General.Ds.Tables("SPERRLIVR").Table.NewRow

@@ -28,7 +28,8 @@ Public Class Main
     Private WithEvents Asso As Asso
 
 
-    Private CBS As Queue = New Queue
+    ' The scanner's reads are queued on its thread and taken by TreatQueue's.
+    Private CBS As Queue = Queue.Synchronized(New Queue)
     Friend WithEvents Scan As IntermecBarcodescanControl
     Private ThTreat As Threading.Thread
     Private _ContinueTreat As Boolean = True
@@ -114,6 +115,7 @@ Public Class Main
         Try
             CType(PnlMain.Controls(0), IScanable).Load(Param, Param1, Param2)
         Catch ex As Exception
+            General.Message(ex.Message, True, Nothing, True)
         End Try
         PnlMain.Controls(0).Focus()
     End Sub

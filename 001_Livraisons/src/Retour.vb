@@ -21,6 +21,8 @@ Public Class Retour
     End Sub
 
     Sub Load(ByVal Param As String, ByVal Param1 As String, ByVal Param2 As String) Implements IScanable.Load
+        ' The list of returns starts anew on each visit and is kept from one entry to the next.
+        TBCHANGELOC.Clear()
         InitSaisie()
     End Sub
 
@@ -125,7 +127,6 @@ Reccom:
 
     Private Sub InitSaisie()
         Drs = Nothing
-        TBCHANGELOC.Clear()
         LblStat.Text = "CODE CONTENANT OU V... "
         _LockVitr = String.Empty
     End Sub

@@ -37,6 +37,24 @@ Public Class AlimTest
     End Sub
 
     <Fact>
+    Public Sub ABacThenAVLocationBookTheContainerAtTheVLocation()
+        P.Read("0012", "20")
+        P.Read("V0001")
+        Assert.Equal({"CONSOMMER TOUTE LA QUANTITE 5 ?", "CONFIRMEZ VOUS CONSOMMER TOUTE LA QUANTITE 5 ?"}, P.Read("10000002", "Yes", "Yes"))
+        Program.WaitFor(Function() Moves("PALETTE='VITRAGE' AND LOC='V0001' AND ARTICLE='ART0001' AND QTE_UN_STOCK=5") = 1 AndAlso Moves("PALETTE='10000002' AND QTE_UN_STOCK=-5 AND TERM=1") = 1)
+        Assert.Equal(0L, Moves("PALETTE='0012'"))
+        Assert.Empty(P.Rows("SPLocStockTb", "PALETTE='10000002' AND ISNEW=0"))
+    End Sub
+
+    <Fact>
+    Public Sub AWholeContainerWithAFractionalQuantity()
+        P.Server("UPDATE SPLocStock SET QTE_UN_STOCK=2.5 WHERE PALETTE='10000002'")
+        P.Read("0012", "20")
+        P.Read("10000002", "Yes", "Yes")
+        Program.WaitFor(Function() Moves("PALETTE='10000002' AND QTE_UN_STOCK=-2.5 AND TERM=1") = 1)
+    End Sub
+
+    <Fact>
     Public Sub ADirectBacAndAVLocationAreLoadedDirectly()
         Assert.Equal({"CHARGER LE BAC EN DIRECT ?", "QUANTITE ?"}, P.Read("0013", "Yes", "3"))
         P.Read("V0001")

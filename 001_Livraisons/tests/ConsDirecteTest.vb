@@ -23,6 +23,14 @@ Public Class ConsDirecteTest
     End Sub
 
     <Fact>
+    Public Sub AWholeContainerWithAFractionalQuantity()
+        P.Server("UPDATE SPLocStock SET QTE_UN_STOCK=2.5 WHERE PALETTE='10000002'")
+        Assert.Equal("CONFIRMEZ VOUS CONSOMMER TOUTE LA QUANTITE 2.5 ?", P.Read("10000002", "Yes", "Yes")(1))
+        Program.WaitFor(Function() CLng(P.Server("SELECT COUNT(*) FROM SPLocStockTb WHERE ISNEW=1 AND PALETTE='10000002' AND QTE_UN_STOCK=-2.5 AND TERM=1")) = 1)
+        Assert.Empty(P.Rows("SPLocStockTb", "PALETTE='10000002' AND ISNEW=0"))
+    End Sub
+
+    <Fact>
     Public Sub AZeroQuantityAndAnUnknownContainerSendNothing()
         Assert.Equal({"CONSOMMER TOUTE LA QUANTITE 10 ?", "QUANTITE ?", "QUANTITE 0 SAISIE ANNULEE!"}, P.Read("10000001", "No", "0"))
         Assert.Equal({"LE CONTENANT 19999999 N'EXISTE PAS !"}, P.Read("19999999"))

@@ -61,6 +61,14 @@ Public Class ConsomTest
     End Sub
 
     <Fact>
+    Public Sub ALaunchConsumesAFractionalQuantityWhole()
+        P.Server("UPDATE SPLocStock SET QTE_UN_STOCK=2.5 WHERE PALETTE='10000002'")
+        P.Read("L260003")
+        P.Read("10000002", "Yes", "Yes")
+        Program.WaitFor(Function() CLng(P.Server("SELECT COUNT(*) FROM SPLocStockTb WHERE ISNEW=1 AND PALETTE='10000002' AND QTE_UN_STOCK=-2.5 AND TERM=1")) = 1)
+    End Sub
+
+    <Fact>
     Public Sub ACartonPreparedForASeries()
         P.Read("GE2600000002")
         Assert.False(Screen.BtnTerm.Visible)
@@ -73,6 +81,9 @@ Public Class ConsomTest
     <Fact>
     Public Sub AContainerBeforeAnySeriesIsRefused()
         Assert.Equal({"VOUS N'AVEZ PAS SCANNE DE SERIE !"}, P.Read("10000001"))
+        ' An article at SHUTTLE offers no shuttle button before a series: it sends the series' needs.
+        Assert.Contains("SHUTTLE 10000004", Assert.Single(P.Read("ART0003")))
+        Assert.False(Screen.BtnShuttle.Visible)
     End Sub
 
     <Fact>

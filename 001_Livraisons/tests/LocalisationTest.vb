@@ -25,6 +25,19 @@ Public Class LocalisationTest
     End Sub
 
     <Fact>
+    Public Sub AContainerConsumedWhileWaitingStillTakesTheLocation()
+        P.Read("10000002")
+        P.Key(Keys.Escape)
+        P.Key(Keys.F4)
+        P.Read("10000002", "Yes", "Yes")
+        P.Key(Keys.Escape)
+        P.Key(Keys.F1)
+        P.Read("10000001")
+        P.Read("A01-005")
+        Program.WaitFor(Function() CLng(P.Server("SELECT COUNT(*) FROM SPLocStockTb WHERE PALETTE='10000002' AND LOC='A01-005' AND ISMODIFIED=1")) = 1)
+    End Sub
+
+    <Fact>
     Public Sub ACartonThenALocationUpdatesTheCartonOnTheServer()
         Assert.Empty(P.Read("1000000003"))
         Assert.Empty(P.Read("B02-001"))

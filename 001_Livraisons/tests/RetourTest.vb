@@ -17,6 +17,8 @@ Public Class RetourTest
         Assert.IsType(Of Retour)(P.Screen)
         Assert.Equal({"QUANTITE ?"}, P.Read("10000001", "3"))
         Assert.Equal(13D, CDec(P.Rows("SPLocStockTb", "PALETTE='10000001' AND ISNEW=0")(0)("QTE_UN_STOCK")))
+        P.Read("10000002", "1")
+        Assert.Equal({"10000002", "10000001"}, CType(CType(P.Screen, Retour).DG.DataSource, DataTable).Rows.Cast(Of DataRow).Select(Function(R) CStr(R("PALETTE"))))
         Program.WaitFor(Function() CLng(P.Server("SELECT COUNT(*) FROM SPLocStockTb WHERE PALETTE='10000001' AND ISRETOUR=1 AND ISNEW=1 AND QTE_UN_STOCK=3")) = 1)
     End Sub
 
