@@ -36,15 +36,10 @@ Module General
 
         SoundByte = My.Resources.BUZZ
 
-        ' Flags for playing the sound such as Async
-        Dim MyFlags() As Long = {PlaySoundFlags.SND_ASYNC, PlaySoundFlags.SND_MEMORY}
-
-        Dim Volume() As Long = {64}
-
         Try
 
             'Play the beep
-            PlaySound(SoundByte, IntPtr.Zero, CType(PlaySoundFlags.SND_MEMORY, Long))
+            PlaySound(SoundByte, IntPtr.Zero, PlaySoundFlags.SND_MEMORY)
         Catch ex As Exception
 
             MessageBox.Show(ex.Message)
@@ -81,7 +76,7 @@ Module General
     ''' </summary>
     Public Function Message(ByVal Text As String, Optional ByVal Ok As Boolean = True, Optional ByVal Title As String = Nothing, Optional ByVal ValidOnScan As Boolean = True) As DialogResult
         Dim d As New MessageD(AddressOf MessageF)
-        Message = CInt(CType(_Main, Control).Invoke(d, New String() {Text, CStr(Ok), Title, CStr(ValidOnScan)}))
+        Message = CInt(_Main.Invoke(d, New String() {Text, CStr(Ok), Title, CStr(ValidOnScan)}))
     End Function
 
     Private Function MessageF(ByVal Text As String, ByVal Ok As String, ByVal Title As String, ByVal ValidOnScan As String) As DialogResult
@@ -100,7 +95,7 @@ Module General
     ''' Shows ChoixLoc on _Main's thread and returns the caption of the site pressed, or Nothing.
     ''' </summary>
     Public Function _Loc() As String
-        Return CStr(CType(_Main, Control).Invoke(New LocD(AddressOf LocF)))
+        Return CStr(_Main.Invoke(New LocD(AddressOf LocF)))
     End Function
 
     Private Function LocF() As String
@@ -123,7 +118,7 @@ Module General
 
         Try
 
-            InputBox = CStr(CType(_Main, Control).Invoke(New InputBoxD(AddressOf InputBoxF), New Object() {Text, Defaut, Title, AutoValidLength}))
+            InputBox = CStr(_Main.Invoke(New InputBoxD(AddressOf InputBoxF), New Object() {Text, Defaut, Title, AutoValidLength}))
 
         Catch ex As Exception
             Message(ex.Message)
@@ -143,7 +138,7 @@ Module General
         ' BtnNo and Escape both give No; any other result returns the typed text.
         If d.ShowDialog = DialogResult.No Then Return "Cancel"
 
-        Return CType(d.Result, Control).Text
+        Return d.Result.Text
 
     End Function
 
@@ -160,9 +155,7 @@ Module General
     ''' </summary>
     Public Function ConvertLocal(ByVal Value As String) As String
 
-        Dim s As String = "0.0"
-
-        If IsNumeric(s) Then
+        If IsNumeric("0.0") Then
             Return Value.Replace(",", ".")
         Else
             Return Value.Replace(".", ",")
