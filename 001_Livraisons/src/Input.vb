@@ -38,7 +38,7 @@ Public Class Input
     Private Sub Input_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Result.KeyDown, MyBase.KeyDown
 
 
-        If e.KeyCode = System.Windows.Forms.Keys.Enter Or e.KeyCode = Windows.Forms.Keys.Enter Then BtnOK_Click(sender, e)
+        If e.KeyCode = System.Windows.Forms.Keys.Enter Then BtnOK_Click(sender, e)
         If e.KeyCode = System.Windows.Forms.Keys.Escape Then BtnNo_Click(sender, e)
     End Sub
 

@@ -67,10 +67,10 @@ Public Class Mess
         If _ValidOnScan Then
             ' Keys are ignored unless LoadVal got ValidOnScan True. Enter answers OK or Yes, and
             ' Escape answers No.
-            If e.KeyCode = 13 Or e.KeyCode = 13 Then
+            If e.KeyCode = Keys.Enter Then
                 BtnOK_Click(sender, e)
             End If
-            If e.KeyCode = 27 Then
+            If e.KeyCode = Keys.Escape Then
                 BtnNo_Click(sender, e)
             End If
         End If
