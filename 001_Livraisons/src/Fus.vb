@@ -32,7 +32,7 @@ Public Class Fus
 
     Public Sub Scan(ByVal Value As String) Implements IScanable.Scan
         Try
-            Dim BndLibrDest As Boolean
+            Dim RefreshTried As Boolean
 
             ' Comparing to Nothing also catches an empty string.
             If Value = Nothing Then Exit Sub
@@ -40,9 +40,9 @@ Public Class Fus
             ' Uppercased before classification and lookups.
             Value = Value.ToUpper
             ' VB And binds tighter than Or, so this reads (4 digits) Or (7 characters, not
-            ' numeric, no dash, not SHUTTLE). IsNumeric(Value) = 0 holds when IsNumeric is False.
-            ' An 8-digit code or a 5-character V code falls to the branches below.
-            If Value.Length = 4 And IsNumeric(Value) Or Value.Length = 7 And IsNumeric(Value) = 0 And Value.IndexOf("-") = -1 And Value <> "SHUTTLE" Then 'Scan bac
+            ' numeric, no dash, not SHUTTLE). An 8-digit code or a 5-character V code falls to the
+            ' branches below.
+            If Value.Length = 4 And IsNumeric(Value) Or Value.Length = 7 And Not IsNumeric(Value) And Value.IndexOf("-") = -1 And Value <> "SHUTTLE" Then 'Scan bac
                 If Value.Length = 4 And IsNumeric(Value) Then 'Scan bac
                     Drs = Ds.Tables("SPBACSTOCK").Table.Select("CB='" & Value & "'")
                     If Drs.Count = 0 Then
@@ -52,7 +52,7 @@ Public Class Fus
                     End If
                     Drs = Ds.Tables("ARTICLE").Table.Select("ARTICLE='" & Drs(0)("ARTICLE").ToString.Replace("'", "''") & "'")
                 Else
-                    Drs = Ds.Tables("ARTICLE").Table.Select("ARTICLE='" & Value.ToString.Replace("'", "''") & "'")
+                    Drs = Ds.Tables("ARTICLE").Table.Select("ARTICLE='" & Value.Replace("'", "''") & "'")
                 End If
 
                 If Drs.Count = 0 Then
@@ -84,8 +84,8 @@ Public Class Fus
                         GoTo Fin
                     End If
                     If Ds.RefreshStock(Value, "PALETTE") Then
-                        If BndLibrDest = False AndAlso Value.Length = 4 Then
-                            BndLibrDest = True
+                        If RefreshTried = False AndAlso Value.Length = 4 Then
+                            RefreshTried = True
                             Continue Do
                         End If
                     End If
@@ -182,15 +182,15 @@ Fin:
                 ' _LockVitr to the scanned location. Otherwise this scan locks the source
                 ' location.
                 If _LockVitr <> Nothing And _ArtVitr <> Nothing Then  'Gestion retour caristes
-                    Dim BndLibrLoc As Boolean
+                    Dim LocRefreshTried As Boolean
                     ' Same single retry as above, keyed on RefreshStock of the locked location.
                     Do
                         Ds.RefreshStock(_LockVitr, "LOC")
                         Drs = Ds.Tables("SPLocStockTb").Table.Select("LOC='" & _LockVitr & "' AND ARTICLE='" & _ArtVitr.Replace("'", "''") & "' AND ISNEW=0")
                         If Drs.Count = 0 Then
                             If Ds.RefreshStock(_LockVitr, "LOC") Then
-                                If BndLibrLoc = False Then
-                                    BndLibrLoc = True
+                                If LocRefreshTried = False Then
+                                    LocRefreshTried = True
                                     Continue Do
                                 End If
                             End If
@@ -308,9 +308,9 @@ Fin:
     End Sub
     Private Sub Palette_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Select Case e.KeyCode
-            Case 27 'ESC
+            Case Keys.Escape
                 Btn_Click(BtnSortie, New System.EventArgs)
-            Case 39 'SHIFT-I
+            Case Keys.Right
                 ' Typed codes go through the same classification as scans; Nothing and "Cancel"
                 ' are ignored there.
                 Scan(General.InputBox("CODE BARRE ?", Nothing, Nothing, 0))
@@ -360,7 +360,7 @@ Fin:
             Dim RowNum As Integer = DG.HitTest(e.X, e.Y).Row
             If RowNum >= 0 And RowNum < TBAJUST.Rows.Count Then
                 Dim Art As String = CStr(TBAJUST.Rows(RowNum)("ARTICLE"))
-                If General.Message(Art & ControlChars.NewLine & CStr(Ds.Tables("ARTICLE").Table.Select("ARTICLE='" & Art.ToString.Replace("'", "''") & "'")(0)("DESIGNATION")), False, Nothing, True) = DialogResult.Yes Then
+                If General.Message(Art & ControlChars.NewLine & CStr(Ds.Tables("ARTICLE").Table.Select("ARTICLE='" & Art.Replace("'", "''") & "'")(0)("DESIGNATION")), False, Nothing, True) = DialogResult.Yes Then
                     Scan(Art)
                 End If
             End If
