@@ -12,7 +12,7 @@ Partial Public Class DataLink
     Dim Th As Threading.Thread
     Dim ThSave As Threading.Thread
     Dim _Stop As Boolean
-    Dim Name As String
+    Dim _Mac As String
     Dim LastDate As DateTime
     Public Event connection_StateChange(ByVal sender As Object, ByVal e As System.Data.StateChangeEventArgs)
     Public Event UpdateDone(ByVal Etape As String)
@@ -226,12 +226,10 @@ Partial Public Class DataLink
     End Sub
 
     Function RefreshStock(ByVal Code As String, ByVal Champ As String) As Boolean
-        Dim Da As SqlClient.SqlDataAdapter
         Dim Tbl As New DataTable
         Dim Rows() As DataRow
         Dim New_Row As DataRow
         Dim J As Integer
-        Dim K As Integer
         Dim Con As SqlClient.SqlConnection = Nothing
         Dim Cmd As SqlClient.SqlCommand
         Dim Dr As SqlClient.SqlDataReader
@@ -265,7 +263,6 @@ Partial Public Class DataLink
                 Rows(i).Delete()
                 SaveDataRow(Rows(i), True)
             Next
-            Dim Objs(Tbl.Columns.Count - 1) As Object
             For i As Integer = 0 To Tbl.Rows.Count - 1
                 New_Row = Tables("SPLocStockTb").Table.NewRow
                 For j = 0 To Tbl.Columns.Count - 1
@@ -283,7 +280,7 @@ Partial Public Class DataLink
     End Function
 
     Private Sub FillDataTable(ByVal TableName As String, ByVal SelectCommand As String, ByVal FromCe As Boolean)
-        Dim Error2 As Boolean
+        Dim ReadFailed As Boolean
         Dim ErrorCode As Integer
 
         Dim Tbl As New DataTable(TableName)
@@ -312,7 +309,7 @@ Partial Public Class DataLink
                             General.Message(ex2.Message, True, Nothing, True)
                         End If
                     End If
-                    Error2 = True
+                    ReadFailed = True
                     GoTo FillFromCe
                 Catch ex As Exception
                     If ErrorCode = 0 Then
@@ -321,7 +318,7 @@ Partial Public Class DataLink
                     Else
                         General.Message(ex.Message, True, Nothing, True)
                     End If
-                    Error2 = True
+                    ReadFailed = True
                     GoTo FillFromCe
                 End Try
 
@@ -385,7 +382,7 @@ FillFromCe:
                 Da.FillSchema(Tbl, SchemaType.Source)
             Catch ex As Exception
             End Try
-            If (Error2 = True) Or (FromCe = True) Then
+            If (ReadFailed = True) Or (FromCe = True) Then
                 Da.Fill(Tbl)
             Else
                 Dim RdCe As New SqlCeCommand
@@ -459,12 +456,11 @@ Reload:
                 Thread.Sleep(1000)
                 GoTo Reload
             Else
-                Return CBool(IIf(Me.ConSQL.State = ConnectionState.Open, True, False))
+                Return Me.ConSQL.State = ConnectionState.Open
             End If
         Else
             _CheckingConnect = True
             Try
-                Dim TimeOut As Date
                 If Me.ConSQL.State <> ConnectionState.Closed Then
                     Me.ConSQL.Close()
                 End If
@@ -1097,10 +1093,10 @@ Error2:
     End Sub
     ReadOnly Property Mac() As String
         Get
-            If Name = Nothing Then
+            If _Mac = Nothing Then
                 LoadMac()
             End If
-            Return Name
+            Return _Mac
         End Get
     End Property
 
@@ -1117,7 +1113,7 @@ Error2:
     Sub LoadMac()
         Dim Adapter As OpenNETCF.Net.Adapter
         Dim Adapters As OpenNETCF.Net.AdapterCollection
-        Name = ""
+        _Mac = ""
         Adapters = Networking.GetAdapters
         Adapter = Nothing
         If Adapters.Count > 0 Then
@@ -1128,11 +1124,11 @@ Error2:
                 End If
             Next
             If Adapter Is Nothing Then
-                Name = "Inconnu"
+                _Mac = "Inconnu"
                 _Ip = "Inconnu"
             Else
                 For i As Integer = 0 To Adapter.MacAddress.Length - 1
-                    Name &= Adapter.MacAddress(i).ToString
+                    _Mac &= Adapter.MacAddress(i).ToString
                 Next
                 _Ip = Adapter.CurrentIpAddress
                 If Adapter.DhcpEnabled Then
@@ -1140,7 +1136,7 @@ Error2:
                 End If
             End If
         Else
-            Name = "Inconnu"
+            _Mac = "Inconnu"
 
         End If
     End Sub
@@ -1162,10 +1158,10 @@ Error2:
                 Dim SystemPowerStatus As New SYSTEM_POWER_STATUS_EX
                 Dim SysPsEx2 As New SYSTEM_POWER_STATUS_EX2
 
-                If Convert.ToInt32(GetSystemPowerStatusEx(SystemPowerStatus, False)) = 1 Then
-                    ACLineStatus = SystemPowerStatus.ACLineStatus.ToString
+                If GetSystemPowerStatusEx(SystemPowerStatus, False) = 1 Then
+                    ACLineStatus = SystemPowerStatus.ACLineStatus
                 End If
-                If Convert.ToInt32(GetSystemPowerStatusEx2(SysPsEx2, Convert.ToUInt32(Marshal.SizeOf(SysPsEx2)), False)) = Marshal.SizeOf(SysPsEx2) Then
+                If GetSystemPowerStatusEx2(SysPsEx2, Marshal.SizeOf(SysPsEx2), False) = Marshal.SizeOf(SysPsEx2) Then
                     ACLineStatus = SysPsEx2.ACLineStatus
                 End If
                 If ACLineStatus = AC_LINE_ONLINE Then
@@ -1185,7 +1181,6 @@ Error2:
                 End If
             Catch ex As Exception
                 _Loaded = False
-            Finally
             End Try
             Thread.Sleep(5000)
         Loop
