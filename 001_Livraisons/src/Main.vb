@@ -52,10 +52,10 @@ Public Class Main
         ThTreat = New Threading.Thread(AddressOf TreatQueue)
         ThTreat.Start()
         General._Main = Me
-        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf HandleExep
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf HandleException
     End Sub
 #End Region
-    Private Sub HandleExep(ByVal sendar As Object, ByVal e As UnhandledExceptionEventArgs)
+    Private Sub HandleException(ByVal sender As Object, ByVal e As UnhandledExceptionEventArgs)
         Try
             General.Message(CType(e.ExceptionObject, Exception).Message, True, Nothing, True)
         Catch ex As Exception
