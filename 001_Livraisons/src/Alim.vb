@@ -95,7 +95,7 @@ Public Class Alim
             If Value.Length = 4 And IsNumeric(Value) _
                Or Value.Length = 7 And Not IsNumeric(Value) And Value.IndexOf("-") = -1 And Value <> "SHUTTLE" Then 'code bac OU code article OU shuttle
                 'RECHERCHE DU STOCK CORRESPONDANT
-                If Drs Is Nothing = False Then
+                If Not Drs Is Nothing Then
                     General.Message("VOUS N'AVEZ PAS VALIDE LA DERNIERE SAISIE!", True, Nothing, True)
                     Return
                 End If
@@ -199,7 +199,7 @@ Public Class Alim
                 Else ' code article
                     'RECHERCHE DU STOCK CORRESPONDANT
                     General.Ds.RefreshStock(Value, "ARTICLE")
-                    Drs = General.Ds.Tables("ARTICLE").Table.Select("ARTICLE='" & Value.ToString().Replace("'", "''") & "'")
+                    Drs = General.Ds.Tables("ARTICLE").Table.Select("ARTICLE='" & Value.Replace("'", "''") & "'")
                     ' Comparing a String with Nothing treats Nothing as empty, so this is true
                     ' only after a glazing code has been scanned. Declining the prompt falls
                     ' through to the normal article path.
@@ -274,7 +274,7 @@ Public Class Alim
                     If Shuttle = True Then BtnShuttle.Visible = True
                     DG.Select(0)
                 Else
-                    If DrBac Is Nothing = False Then
+                    If Not DrBac Is Nothing Then
                         If General.Message("PAS DE STOCK !" & vbCrLf & "VALIDER LA RUPTURE ?", False, Nothing, True) = System.Windows.Forms.DialogResult.Yes Then
                             ' With a bac, the operator can flag it out of stock at once. The click
                             ' handler also resets the screen.
@@ -301,11 +301,10 @@ Public Class Alim
                 DrLocStock("PALETTE") = IIf(DrBac Is Nothing, "SHUTTLE", Value)
                 DrLocStock("ISNEW") = True
                 DrLocStock("ARTICLE") = DrArt("ARTICLE")
-                If DrBac Is Nothing = False Then
+                If Not DrBac Is Nothing Then
                     ' ALIMSSENS bacs need a serial code of 7 characters starting with L. Any other
                     ' input prompts again, and only Cancel leaves.
-                    Dim bac As Boolean = General.IsNull(DrBac("ALIMSSENS"), False)
-                    If bac Then
+                    If General.IsNull(DrBac("ALIMSSENS"), False) Then
                         Dim RepL As String
                         Do
                             RepL = General.InputBox("CODE SERIE ?", Nothing, Nothing, 0)
@@ -328,7 +327,7 @@ Public Class Alim
                 LblStat.Text = Value & vbCrLf & "CODE CONTENANT ?"
                 _LockVitr = Value
                 General.Ds.RefreshStock(Value, "LOC")
-                Drs = General.Ds.Tables("SPLocStockTb").Table.Select("LOC='" & Value.ToString().Replace("'", "''") & "' AND ISNEW=0 AND QTE_UN_STOCK>0", "QTE_UN_STOCK") 'TABLEAU DES VERRES PAR LOCALISATION VITRAGE
+                Drs = General.Ds.Tables("SPLocStockTb").Table.Select("LOC='" & Value.Replace("'", "''") & "' AND ISNEW=0 AND QTE_UN_STOCK>0", "QTE_UN_STOCK") 'TABLEAU DES VERRES PAR LOCALISATION VITRAGE
                 TBAJUST.Rows.Clear()
                 If Drs.Length > 0 Then
                     For i As Integer = 0 To Drs.Length - 1
@@ -366,7 +365,7 @@ Public Class Alim
                 ' rebuilt under PALETTE VITRAGE.
                 If _LockVitr <> String.Empty And Value <> "SHUTTLE" Then 'code palette VITRAGE ##################################
                     General.Ds.RefreshStock(Value, "PALETTE")
-                    Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='" & Value.ToString().Replace("'", "''") & "' AND ISNEW=0")
+                    Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='" & Value.Replace("'", "''") & "' AND ISNEW=0")
                     If Drs.Count = 0 Then
                         General.Message("LE CONTENANT " & Value & " N'EXISTE PAS !", True, Nothing, True)
                         InitSaisie()
@@ -620,7 +619,7 @@ Qt2:
             Dim Row As Integer = DG.HitTest(e.X, e.Y).Row
             If Row >= 0 And Row < TBAJUST.Rows.Count Then
                 Dim VerreRef As String = TBAJUST.Rows(Row)("ARTICLE")
-                Dim Libelle As String = General.Ds.Tables("ARTICLE").Table.Select("ARTICLE='" & VerreRef.ToString().Replace("'", "''") & "'")(0)("DESIGNATION")
+                Dim Libelle As String = General.Ds.Tables("ARTICLE").Table.Select("ARTICLE='" & VerreRef.Replace("'", "''") & "'")(0)("DESIGNATION")
                 Dim Diag As DialogResult = General.Message(VerreRef & vbCrLf & Libelle, False, Nothing, True)
                 If Diag = System.Windows.Forms.DialogResult.Yes Then
                     Scan(VerreRef)

@@ -160,9 +160,6 @@ Public Class Asso
     End Sub
 
     Private Sub DG_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
-        Exit Sub
-
-
     End Sub
     Public Sub New()
 

@@ -28,8 +28,7 @@ Public Class ChangeLoc : Implements IScanable
                 ' the refresh falls through to the error.
                 Dim RefreshTried As Boolean
 ' ISNEW=0 ignores rows this screen created locally.
-LRefresh:       Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='" & Value.ToString & "' AND ISNEW=0")
-                Dim Qte As Decimal = Nothing
+LRefresh:       Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='" & Value & "' AND ISNEW=0")
                 If Drs.Length > 0 Then
                     Dim dr As DataRow = TBCHANGELOC.NewRow
                     dr("ARTICLE") = Drs(0)("ARTICLE")
@@ -77,8 +76,6 @@ LRefresh:       Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='"
                     General.Message("SCANNEZ LE PRODUIT AVANT LA LOCALISATION !", True, Nothing, True)
                     Exit Sub
                 Else
-                    Dim ArticleOkay As Boolean = True
-                    Dim LocOkay As Boolean = True
                     ' Every row still waiting for a location gets this code in one pass, not only
                     ' the last item scanned.
                     Dim drPals() As DataRow = TBCHANGELOC.Select("LOC=''")
@@ -91,16 +88,16 @@ LRefresh:       Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='"
                             ' ArticlesOk is a "|"-separated list, so each article is checked
                             ' against the location only once.
                             If Not ArticlesOk.IndexOf("|" & drPals(i)("ARTICLE").ToString & "|") <> -1 Then
-                                Dim Qte As DataRow() = General.Ds.Tables("SPLocStockTb").Table.Select("LOC='" & Value.ToString & "' AND ARTICLE<>'" & drPals(i)("ARTICLE").ToString.Replace("'", "''") & "' AND ISNEW=0")
-                                If Qte.Count > 0 Then
+                                Dim Occupants As DataRow() = General.Ds.Tables("SPLocStockTb").Table.Select("LOC='" & Value & "' AND ARTICLE<>'" & drPals(i)("ARTICLE").ToString.Replace("'", "''") & "' AND ISNEW=0")
+                                If Occupants.Count > 0 Then
                                     If Msg = Nothing Then
                                         Msg = "L'EMPLACEMENT A DEJA DES CONTENANTS !" & vbCrLf
                                     End If
-                                    For ii As Integer = 0 To Qte.Count - 1
+                                    For ii As Integer = 0 To Occupants.Count - 1
                                         ' Containers that are part of this same batch are left out
                                         ' of the warning.
-                                        If TBCHANGELOC.Select("LOC='' AND PALETTE='" & Qte(ii)("PALETTE") & "'").Count = 0 Then
-                                            Msg += Qte(ii)("PALETTE") & " " & Qte(ii)("ARTICLE") & vbCrLf
+                                        If TBCHANGELOC.Select("LOC='' AND PALETTE='" & Occupants(ii)("PALETTE") & "'").Count = 0 Then
+                                            Msg += Occupants(ii)("PALETTE") & " " & Occupants(ii)("ARTICLE") & vbCrLf
                                         End If
                                     Next
                                 End If
@@ -121,9 +118,6 @@ LRefresh:       Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='"
                             Drs = General.Ds.Tables("SPLocStockTb").Table.Select("PALETTE='" & drPals(i)("PALETTE").ToString & "' AND ISNEW=0")
                             If Drs.Length > 0 Then
                                 For ii As Integer = 0 To Drs.Length - 1
-                                    If ii = Drs.Length - 1 And i = drPals.Count - 1 Then
-                                        LocOkay = False
-                                    End If
                                     Dim dr As DataRow = Drs(ii)
                                     dr.Table.Columns("LOC").ReadOnly = False
                                     dr.Table.Columns("ISMODIFIED").ReadOnly = False

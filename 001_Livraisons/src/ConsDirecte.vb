@@ -32,7 +32,7 @@ Public Class ConsDirecte
                 Ds.RefreshStock(Value, "LOC")
                 ' Only existing stock lines (ISNEW=0) with a positive quantity are listed, in
                 ' ascending quantity order.
-                Drs = Ds.Tables("SPLocStockTb").Table.Select("LOC='" + Value.ToString.Replace("'", "''") + "' AND ISNEW=0 AND QTE_UN_STOCK>0", "QTE_UN_STOCK")
+                Drs = Ds.Tables("SPLocStockTb").Table.Select("LOC='" + Value.Replace("'", "''") + "' AND ISNEW=0 AND QTE_UN_STOCK>0", "QTE_UN_STOCK")
                 TBAJUST.Rows.Clear()
                 If Drs.Length > 0 Then
                     ' Each stock line gives two grid rows, "article : qty" then the designation.
@@ -50,8 +50,7 @@ Public Class ConsDirecte
                         Dr("LIBELLE") = Ds.Tables("ARTICLE").Table.Select("ARTICLE='" + Drs(iart)("ARTICLE").ToString.Replace("'", "''") + "'")(0)("DESIGNATION").ToString.Replace("Vitrage ", "")
                         TBAJUST.Rows.Add(Dr)
                     Next
-                    Dim Fo As Font = New Font("Arial", 10, FontStyle.Bold)
-                    DG.Font = Fo
+                    DG.Font = New Font("Arial", 10, FontStyle.Bold)
                     DG.DataSource = TBAJUST
                     Try
                         DG.Select(0)
@@ -171,8 +170,7 @@ SAISIE_ENTIERE:
         Try
             Drs = Nothing
             TBCHANGELOC.Clear()
-            Dim Fo As Font = New Font("Arial", 14, FontStyle.Bold)
-            DG.Font = Fo
+            DG.Font = New Font("Arial", 14, FontStyle.Bold)
             DG.DataSource = TBCHANGELOC
             LblStat.Text = "CODE CONTENANT OU V..."
             _LockVitr = String.Empty
@@ -262,7 +260,7 @@ SAISIE_ENTIERE:
             Dim hti As DataGrid.HitTestInfo = Me.DG.HitTest(e.X, e.Y)
             If hti.Row >= 0 And hti.Row < TBAJUST.Rows.Count Then
                 Dim Article As String = TBAJUST.Rows(hti.Row)("ARTICLE")
-                Dim Designation As String = Ds.Tables("ARTICLE").Table.Select("ARTICLE='" + Article.ToString.Replace("'", "''") + "'")(0)("DESIGNATION")
+                Dim Designation As String = Ds.Tables("ARTICLE").Table.Select("ARTICLE='" + Article.Replace("'", "''") + "'")(0)("DESIGNATION")
                 If General.Message(Article + vbCrLf + Designation, False, Nothing, True) = DialogResult.Yes Then
                     Scan(Article)
                 End If

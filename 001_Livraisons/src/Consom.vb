@@ -419,7 +419,7 @@ QTE:
     ''' <summary>
     ''' Queued rows are sent to the server before the entry is reset.
     ''' </summary>
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnTerm.Click
+    Private Sub BtnTerm_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnTerm.Click
         Ds.SaveServer()
         InitSaisie()
     End Sub

@@ -66,7 +66,6 @@ Public Class Livraison
                         General.Message("VOUS DEVEZ SELECTIONNER UN CONTAINER/CAMION !", True, Nothing, True)
                     Else
                         If Me.BtnSuppr.BackColor = Color.Red Then
-                            Dim Val As String = Value
                             Dim RowPals As DataRow() = General.Ds.Tables("GCLG_PALETTE").Table.Select("PALETTE='" & Value & "'")
                             If RowPals.Count > 0 Then
                                 ' Blocks until General._Loc returns a value. From here on Value
@@ -120,7 +119,7 @@ Public Class Livraison
                         If DrsMvt.Length = 0 Then
                             'tentative d'actualisation du stock
                             General.Ds.RefreshStock(Value, "PALETTE")
-                            DrsMvt = General.Ds.Tables("GSMVT").Table.Select("PALETTE='" & Value.ToString & "'")
+                            DrsMvt = General.Ds.Tables("GSMVT").Table.Select("PALETTE='" & Value & "'")
                         End If
                         ' Zero matching stock rows means an unknown package. More than one means
                         ' it is not sorted. In both cases an SPERRLIVR row is saved and the
