@@ -128,18 +128,18 @@ Public Class MainControl
     Public Delegate Sub ChangeImageD(ByVal no As Integer)
     Private Sub ChangeImage(ByVal no As Integer)
         If no = 0 Then
-            PB.Image = My.Resources.resource
+            PB.Image = My.Resources.ConnectionOpen
         Else
-            PB.Image = My.Resources.resource1
+            PB.Image = My.Resources.ConnectionClosed
         End If
     End Sub
     Public Delegate Sub ChangeConD(ByVal no As Integer)
     Private Sub ChangeCon(ByVal no As Integer)
         If no = 0 Then
-            PB.Image = My.Resources.resource
+            PB.Image = My.Resources.ConnectionOpen
         Else
 
-            PB.Image = My.Resources.resource1
+            PB.Image = My.Resources.ConnectionClosed
         End If
     End Sub
     Private Delegate Sub AdvancedD()

@@ -69,9 +69,9 @@ Namespace My.Resources
         '''<summary>
         '''  Recherche une ressource localisée de type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property resource() As System.Drawing.Bitmap
+        Friend ReadOnly Property ConnectionOpen() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("resource", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("ConnectionOpen", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
             End Get
         End Property
@@ -79,9 +79,9 @@ Namespace My.Resources
         '''<summary>
         '''  Recherche une ressource localisée de type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property resource1() As System.Drawing.Bitmap
+        Friend ReadOnly Property ConnectionClosed() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("resource1", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("ConnectionClosed", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
             End Get
         End Property
